@@ -325,19 +325,20 @@ Partial Public Class principale
     ''' <summary>
     ''' Same processing as leggi_ep0001_mysql, except that squad line-ups come from the Jet file at
     ''' xDataBaseEp instead of the local MySQL database. MySQL EP0001 is only used for results, when
-    ''' GloEPMode is not 0.
+    ''' GloEPMode is not 0. For "Elfipa" both line-ups and results come from the database at XPath.
     ''' </summary>
-    Private Sub leggi_ep0001_mdb()
+    Private Sub leggi_ep0001_mdb(Optional operazione As String = "EP0001")
         Dim aprimdb As String
         Dim aprimdbep As String
         Dim aprimdbepc As String
+        Dim elfipa As Boolean = (operazione = "Elfipa")
 
         Dim xora As Date = Now
         Dim str As String
 
         aprimdb = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase
-        aprimdbep = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBaseEp
-        aprimdbepc = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & XDataBaseEpC
+        aprimdbep = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & IIf(elfipa, XPath, xDataBaseEp)
+        aprimdbepc = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & IIf(elfipa, XPath, XDataBaseEpC)
 
         Dim Conn As New OleDb.OleDbConnection(aprimdb)
 
@@ -440,7 +441,7 @@ Partial Public Class principale
                                     ' GloEPMode 0 reads results from a Jet file, XDataBaseEpC or
                                     ' xDataBaseEp by GloEP001C. Any other value reads them from
                                     ' local MySQL.
-                                    If GloEPMode = 0 Then
+                                    If GloEPMode = 0 Or elfipa Then
                                         Dim xaprimdb As String
                                         If GloEP001C = 1 Then
                                             xaprimdb = aprimdbepc
@@ -613,15 +614,22 @@ Partial Public Class principale
             Dim xlista As New ListViewItem
 
             With xlista
-                .Text = "EP0001"
+                .Text = operazione
                 .SubItems.Add(xoral.ToString)
                 .SubItems.Add("Lettura risultati da elfipa mdb")
                 .SubItems.Add("ERROR - " & ex.Message)
                 elaborazioni.Items.Add(xlista)
             End With
+            ' Only Elfipa errors reach the remote log, once a day.
+            If elfipa Then scrivilogerrori(xlista.Text, xoral, xlista.SubItems(2).Text, xlista.SubItems(3).Text)
             Conn.Close()
         End Try
     End Sub
 
+    ' Elfipa (sources F and A) lays out line-ups and targets as EP0001 does (NOMI, RISULTATI), in
+    ' the database at XPath.
+    Private Sub leggi_elfipa()
+        leggi_ep0001_mdb("Elfipa")
+    End Sub
 
 End Class

@@ -103,6 +103,82 @@ Partial Public Class principale
     End Sub
 
     ''' <summary>
+    ''' Publishes the Programma rows starting between datameno2 and data2 into the remote programma
+    ''' table, as an upsert on Anno and Gara with the columns copied by name, then aligns cartucce
+    ''' and fucili, whose codes the registrations use.
+    ''' </summary>
+    Private Sub leggi_aggiorna_programma()
+        Dim selezione As String
+        Dim connessione As OleDbConnection
+        Dim parametri As OleDbCommand
+        Dim selezionati As OleDbDataAdapter
+        Dim registroprogramma As DataSet
+        Dim comando As MySqlCommand
+        Dim connessioneMy As MySqlConnection
+
+        elaborazione.Text = "Importazione programma in corso..."
+        Application.DoEvents()
+        datameno2 = Today.AddDays(-2)
+        data2 = Today.AddDays(2)
+
+        connessione = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase)
+        connessioneMy = New MySqlConnection("server=db.example;database=" & codicelicenza & ";user id=root;password=<password>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE")
+        Try
+            selezione = "Select * from Programma where Data_Inizio >= #" & prepara_data_now(datameno2) & "# and Data_Inizio <= #" & prepara_data_now(data2) & "#"
+            registroprogramma = New DataSet
+            selezionati = New OleDbDataAdapter
+            parametri = New OleDbCommand
+            With parametri
+                .Connection = connessione
+                .CommandType = CommandType.Text
+                .CommandText = selezione
+            End With
+            selezionati.SelectCommand = parametri
+            selezionati.Fill(registroprogramma, "programma")
+
+            If registroprogramma.Tables(0).Rows.Count > 0 Then
+                connessioneMy.Open()
+                For importati = 0 To registroprogramma.Tables(0).Rows.Count - 1
+                    ' Columns go by name, as in importa_societa; values keep their type.
+                    Dim campi As String = ""
+                    Dim valorci As String = ""
+                    Dim aggiorna As String = ""
+                    comando = New MySqlCommand
+                    For incolonna = 0 To registroprogramma.Tables(0).Columns.Count - 1
+                        Dim nomeColonna As String = registroprogramma.Tables(0).Columns(incolonna).ColumnName
+                        Dim nomeParametro As String = "@valore" & incolonna.ToString
+                        If incolonna > 0 Then
+                            campi = campi & " , "
+                            valorci = valorci & " , "
+                            aggiorna = aggiorna & " , "
+                        End If
+                        campi = campi & nomeColonna
+                        valorci = valorci & nomeParametro
+                        aggiorna = aggiorna & nomeColonna & " = values(" & nomeColonna & ")"
+                        comando.Parameters.AddWithValue(nomeParametro, registroprogramma.Tables(0).Rows(importati).Item(incolonna))
+                    Next
+                    With comando
+                        .CommandText = "insert into programma (" & campi & ") VALUES (" & valorci & ") ON DUPLICATE KEY UPDATE " & aggiorna
+                        .Connection = connessioneMy
+                    End With
+                    comando.ExecuteNonQuery()
+                Next
+            End If
+        Catch ex As Exception
+            Dim linea As New ListViewItem
+            linea.Text = "Programma"
+            linea.SubItems.Add(Now.ToString)
+            linea.SubItems.Add("Allineamento tabella 'programma'")
+            linea.SubItems.Add("ERROR - " & ex.Message)
+            elaborazioni.Items.Add(linea)
+            Call scrivilogerrori(elaborazioni.Items(elaborazioni.Items.Count - 1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(2).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(3).Text)
+        End Try
+        If connessioneMy.State = ConnectionState.Open Then connessioneMy.Close()
+        leggi_cartucce()
+        leggi_fucili()
+    End Sub
+
+    ''' <summary>
     ''' Same upsert as leggi_cartucce, from TabFucili into fucili. The remote connection opens only
     ''' when there are rows.
     ''' </summary>
@@ -354,8 +430,6 @@ Partial Public Class principale
                         InsertMySql = InsertMySql + " , "
                     End If
 
-                    HasClassSpec = False
-
                     ' Fields 17 to 25 are Class_Spec1 to Class_Spec9. Each non-blank one adds a
                     ' tuple keyed by Anno, Gara, Progressivo and Reiscrizione.
                     For indice = 17 To 25
@@ -368,9 +442,8 @@ Partial Public Class principale
 
                             InsertClassSpec = InsertClassSpec + " (" & registroprogramma.Tables(0).Rows(contaimp).Item(0).ToString.Trim & " , " & registroprogramma.Tables(0).Rows(contaimp).Item(1).ToString.Trim & " , "
                             InsertClassSpec = InsertClassSpec + " " & registroprogramma.Tables(0).Rows(contaimp).Item(2).ToString.Trim & " , " & registroprogramma.Tables(0).Rows(contaimp).Item(3).ToString.Trim & " , "
-                            ' NumeroClassSpec receives the field index, not the class spec number,
-                            ' so Class_Spec1 is stored as 17.
-                            InsertClassSpec = InsertClassSpec + " " & indice.ToString & " , '" & registroprogramma.Tables(0).Rows(contaimp).Item(indice).ToString.Trim & "') , "
+                            ' NumeroClassSpec is the class spec number: field 17 (Class_Spec1) is 1.
+                            InsertClassSpec = InsertClassSpec + " " & (indice - 16).ToString & " , '" & registroprogramma.Tables(0).Rows(contaimp).Item(indice).ToString.Trim & "') , "
 
                             UpdateMySql = " ON DUPLICATE KEY UPDATE  Anno = values(anno), Gara = values(gara), progressivoiscr = values(ProgressivoIscr), 
                                               Reiscrizione = values(Reiscrizione), numeroclassspec = values(NumeroClassSpec), valore = values(Valore)"
@@ -393,6 +466,8 @@ Partial Public Class principale
                 End With
 
                 If InsertIscrClassSpec.Trim <> "" And InsertClassSpec.Trim <> "" And UpdateMySql <> "" Then
+                    comando = New MySqlCommand(InsertIscrClassSpec & InsertClassSpec & UpdateMySql, connessioneMy)
+                    comando.ExecuteNonQuery()
                 End If
 
 

@@ -71,30 +71,7 @@ Partial Public Class principale
                     If Val(ds.Tables(0).Rows(jj).Item(0)) <> anno_1 Or Val(ds.Tables(0).Rows(jj).Item(1)) <> gara_1 Then
                         anno_1 = Val(ds.Tables(0).Rows(jj).Item(0))
                         gara_1 = Val(ds.Tables(0).Rows(jj).Item(1))
-                        ' Anno is compared as a quoted value and Gara as a number. Unlike the main
-                        ' query there is no upper limit of 500 on the group code.
-                        sql = "Select distinct(cod_gruppo), Descrizione from classifiche where cod_gruppo >= 300 And " &
-                                                       "Anno = " & Chr(34) & anno_1.ToString & Chr(34) & " and Gara = " & gara_1.ToString
-                        cmd.Connection = cn
-                        cmd.CommandType = CommandType.Text
-                        cmd.CommandText = sql
-                        da.SelectCommand = cmd
-                        ' This table is added after "programma", so it is Tables(1) below. It is
-                        ' cleared on each new competition so only that competition's groups are
-                        ' left.
-                        If ds.Tables.Contains("classifichesquadra") Then
-                            ds.Tables("classifichesquadra").Clear()
-                        End If
-                        da.Fill(ds, "classifichesquadra")
-                        For ii = 0 To ds.Tables(1).Rows.Count - 1
-                            sql = "insert into gruppiclassifichesquadra ( Anno, Gara, Gruppo, Descrizione) values (" & anno_1.ToString & " , " & gara_1.ToString & " , "
-                            sql = sql & "@gruppo , @descrizione) ON DUPLICATE KEY UPDATE " &
-                                          "Descrizione =  @descrizione"
-                            Dim comando_mysql = New MySqlCommand(sql, cn_mysql)
-                            comando_mysql.Parameters.AddWithValue("@gruppo", ds.Tables(1).Rows(ii).Item(0).ToString)
-                            comando_mysql.Parameters.AddWithValue("@descrizione", ds.Tables(1).Rows(ii).Item(1).ToString)
-                            comando_mysql.ExecuteNonQuery()
-                        Next
+                        scrivi_gruppi_squadra(cn, cn_mysql, anno_1, gara_1)
                         ' These deletes run once per competition, before any file is loaded, so
                         ' the later loads replace its rows instead of adding to them. If a load
                         ' below fails, that table holds no rows for the competition until the next
@@ -367,9 +344,69 @@ Partial Public Class principale
             cn_mysql.Close()
         End If
     End Sub
+    ''' <summary>
+    ''' Publishes the team ranking groups of the running competitions, as importa_gruppi_classifiche
+    ''' does for the individual ones.
+    ''' </summary>
     Private Sub importa_gruppi_classifiche_squadre()
+        Dim cn As OleDbConnection = New OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase)
+        Dim data_inizio As Date = Now
+        Dim cn_mysql As MySqlConnection = New MySqlConnection("server=server.example;database=" & generale.codicelicenza & ";user id=root;password=YOUR_DB_PASSWORD;port=3306;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE")
+        Try
+            Dim ds = New DataSet
+            Dim da = New OleDbDataAdapter
+            Dim cmd = New OleDbCommand
+            cmd.Connection = cn
+            cmd.CommandType = CommandType.Text
+            cmd.CommandText = "select anno, gara from programma where data_inizio <= #" & prepara_data_now(Now) & "# and data_fine >= #" & prepara_data_now(Now) & "# order by anno, gara"
+            da.SelectCommand = cmd
+            da.Fill(ds, "programma")
+            If ds.Tables(0).Rows.Count > 0 Then
+                cn_mysql.Open()
+                For ii = 0 To ds.Tables(0).Rows.Count - 1
+                    scrivi_gruppi_squadra(cn, cn_mysql, Val(ds.Tables(0).Rows(ii).Item(0)), Val(ds.Tables(0).Rows(ii).Item(1)))
+                Next
+            End If
+        Catch ex As Exception
+            Dim item_1 As New ListViewItem
+            item_1.Text = "Gruppi Classifiche Squadra"
+            item_1.SubItems.Add(data_inizio.ToString)
+            item_1.SubItems.Add("Importazione gruppi classifiche squadra")
+            item_1.SubItems.Add("ERROR - " & ex.Message)
+            elaborazioni.Items.Add(item_1)
+            scrivilogerrori(elaborazioni.Items(elaborazioni.Items.Count - 1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(2).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(3).Text)
+        End Try
+        If cn_mysql.State = ConnectionState.Open Then
+            cn_mysql.Close()
+        End If
+    End Sub
 
-
+    ''' <summary>
+    ''' Publishes one competition's team ranking groups (300 to 499) into gruppiclassifichesquadra.
+    ''' </summary>
+    Private Sub scrivi_gruppi_squadra(cn As OleDbConnection, cn_mysql As MySqlConnection, anno_1 As Long, gara_1 As Long)
+        Dim sql As String
+        Dim ds = New DataSet
+        Dim da = New OleDbDataAdapter
+        Dim cmd = New OleDbCommand
+        ' Anno is compared as a quoted value and Gara as a number; groups from 500 up are
+        ' individual ones.
+        sql = "Select distinct(cod_gruppo), Descrizione from classifiche where cod_gruppo >= 300 And cod_gruppo < 500 And " &
+                                       "Anno = " & Chr(34) & anno_1.ToString & Chr(34) & " and Gara = " & gara_1.ToString
+        cmd.Connection = cn
+        cmd.CommandType = CommandType.Text
+        cmd.CommandText = sql
+        da.SelectCommand = cmd
+        da.Fill(ds, "classifichesquadra")
+        For ii = 0 To ds.Tables("classifichesquadra").Rows.Count - 1
+            sql = "insert into gruppiclassifichesquadra ( Anno, Gara, Gruppo, Descrizione) values (" & anno_1.ToString & " , " & gara_1.ToString & " , "
+            sql = sql & "@gruppo , @descrizione) ON DUPLICATE KEY UPDATE " &
+                          "Descrizione =  @descrizione"
+            Dim comando_mysql = New MySqlCommand(sql, cn_mysql)
+            comando_mysql.Parameters.AddWithValue("@gruppo", ds.Tables("classifichesquadra").Rows(ii).Item(0).ToString)
+            comando_mysql.Parameters.AddWithValue("@descrizione", ds.Tables("classifichesquadra").Rows(ii).Item(1).ToString)
+            comando_mysql.ExecuteNonQuery()
+        Next
     End Sub
 
 End Class

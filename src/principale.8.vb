@@ -442,6 +442,59 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
         temporizzatore.Enabled = True
     End Sub
 
+    ''' <summary>
+    ''' Copies Batterie.Flag_Stato of the running competitions' squads into FlagStato of the live
+    ''' rows under each squad's header.
+    ''' </summary>
+    Private Sub aggiorna_stato_batteria()
+        Dim cn As New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase)
+        Dim begin_time As DateTime = Now
+        Dim cnMy As New MySqlConnection("server=db-server.example;database=" & codicelicenza & ";user id=root;password=YOUR_PASSWORD;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE")
+        Try
+            Dim sql As String = "select batterie.anno, batterie.gara, batterie.giorno, batterie.campo, batterie.batteria, batterie.serie, batterie.flag_stato from batterie, programma" &
+                " where programma.anno = batterie.anno and programma.gara = batterie.gara and programma.data_inizio <= #" & prepara_data_now(Now) & "# and programma.data_fine >= #" & prepara_data_now(Now) & "#"
+            Dim ds As New DataSet
+            Dim da As New OleDbDataAdapter
+            Dim cmd As New OleDbCommand
+            cmd.Connection = cn
+            cmd.CommandType = CommandType.Text
+            cmd.CommandText = sql
+            da.SelectCommand = cmd
+            da.Fill(ds, "batterie")
+            If ds.Tables(0).Rows.Count > 0 Then
+                cnMy.Open()
+                For Each riga As DataRow In ds.Tables(0).Rows
+                    sql = "update risultatiriga, risultatitestata set risultatiriga.FlagStato = @stato where risultatiriga.Progressivo = risultatitestata.Progressivo" &
+                        " and risultatitestata.Anno = @anno and risultatitestata.Gara = @gara and risultatitestata.Giorno = @giorno and risultatitestata.Campo = @campo" &
+                        " and risultatitestata.Batteria = @batteria and risultatitestata.Serie = @serie"
+                    Dim comando As New MySqlCommand(sql, cnMy)
+                    comando.Parameters.AddWithValue("@stato", riga("flag_stato").ToString)
+                    comando.Parameters.AddWithValue("@anno", riga(0))
+                    comando.Parameters.AddWithValue("@gara", riga(1))
+                    comando.Parameters.AddWithValue("@giorno", riga(2))
+                    comando.Parameters.AddWithValue("@campo", riga(3))
+                    comando.Parameters.AddWithValue("@batteria", riga(4))
+                    comando.Parameters.AddWithValue("@serie", riga(5).ToString)
+                    comando.ExecuteNonQuery()
+                Next
+            End If
+        Catch ex As Exception
+            Dim aggiungioggetto As New ListViewItem
+            aggiungioggetto.Text = "Stato batterie"
+            aggiungioggetto.SubItems.Add(begin_time.ToString)
+            aggiungioggetto.SubItems.Add("Aggiornamento stato batterie")
+            aggiungioggetto.SubItems.Add("ERROR - " & ex.Message)
+            elaborazioni.Items.Add(aggiungioggetto)
+            scrivilogerrori(elaborazioni.Items(elaborazioni.Items.Count - 1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems.Item(1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems.Item(2).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems.Item(3).Text)
+        End Try
+        If cnMy.State = ConnectionState.Open Then cnMy.Close()
+    End Sub
+
+    ' Clears the progress label once a tick is over, as Button4 does.
+    Private Sub resetta_controlli()
+        elaborazione.Text = ""
+    End Sub
+
     Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
 
         temporizzatore.Enabled = Not temporizzatore.Enabled

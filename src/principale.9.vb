@@ -87,6 +87,20 @@ Partial Public Class principale
         LeggiWatchDog()
     End Sub
 
+    ' List rows already shown in the tray balloon.
+    Private righewatchdog As Integer
+
+    ' Shows the newest list row in the tray balloon when the list has grown since the last look.
+    Private Sub LeggiWatchDog()
+        If elaborazioni.Items.Count > righewatchdog Then
+            righewatchdog = elaborazioni.Items.Count
+            With elaborazioni.Items(righewatchdog - 1)
+                NotifyIcon1.BalloonTipText = .Text & " - " & .SubItems(2).Text & " - " & .SubItems(3).Text
+            End With
+            NotifyIcon1.ShowBalloonTip(5000)
+        End If
+    End Sub
+
 
     Private Sub Button5_Click(sender As Object, e As EventArgs) Handles Button5.Click
         odt_pdf()

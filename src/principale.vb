@@ -25,6 +25,36 @@ Partial Public Class principale
     Public data2 As DateTime
     Public datameno2 As DateTime
 
+    ' EP0001: 0 reads the Jet files, anything else the local MySQL; GloEP001C = 1 takes the
+    ' results from XDataBaseEpC.
+    Public GloEPMode As Integer
+    Public GloEP001C As Integer
+    ' True loads the programme on the next tick: at start and on every Stop.
+    Public oktemporizzatore As Boolean = True
+
+    ''' <summary>
+    ''' Reads setup.txt beside the program, one value a line: the competition manager's database,
+    ''' the EP0001 file, the EP0001 results file, the Elfipa database, the licence code, the live
+    ''' source (E, F or A), GloEPMode and GloEP001C.
+    ''' </summary>
+    Private Sub principale_Load(sender As Object, e As EventArgs) Handles Me.Load
+        Dim righe() As String = IO.File.ReadAllLines(Application.StartupPath & "\setup.txt")
+        For indice As Integer = 0 To Math.Min(righe.Length, rigasetup.Length) - 1
+            rigasetup(indice) = righe(indice).Trim
+        Next
+        xDataBase = rigasetup(0)
+        xDataBaseEp = rigasetup(1)
+        XDataBaseEpC = rigasetup(2)
+        XPath = rigasetup(3)
+        codicelicenza = rigasetup(4)
+        GloSourceLive = rigasetup(5)
+        GloEPMode = Val(rigasetup(6))
+        GloEP001C = Val(rigasetup(7))
+        datameno2 = Today.AddDays(-2)
+        data2 = Today.AddDays(2)
+        CreateContextMenu()
+    End Sub
+
     Public Sub New()
         InitializeComponent()
     End Sub
