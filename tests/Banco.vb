@@ -1,0 +1,79 @@
+Imports System.Reflection
+Imports MySql.Data.MySqlClient
+Imports Npgsql
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Shared by the tests: the form as Main makes it, and rows put into and read from the stand-ins
+''' (started by stubs/avvia.sh).
+''' </summary>
+Public Module Banco
+    Public Const Codice As String = "GG00001"
+
+    ' The form as Main makes it, with Load run on a setup.txt written here.
+    Public Function NuovaForma(Optional sorgente As String = "E", Optional epMode As String = "0", Optional ep001c As String = "0", Optional elfipa As String = "C:\Elfipa\Elfipa.mdb") As principale
+        IO.File.WriteAllLines(IO.Path.Combine(Application.StartupPath, "setup.txt"),
+            {"C:\GestGare\GestGare.mdb", "C:\EP0001\EP0001.mdb", "C:\EP0001\EP0001C.mdb", elfipa, Codice, sorgente, epMode, ep001c})
+        Dim forma As New principale()
+        Chiama(forma, "principale_Load", Nothing, EventArgs.Empty)
+        Return forma
+    End Function
+
+    Public Function Chiama(forma As principale, metodo As String, ParamArray argomenti() As Object) As Object
+        Return GetType(principale).GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).Invoke(forma, argomenti)
+    End Function
+
+    ' A Jet file (PostgreSQL database named after it).
+    Public Sub Jet(sql As String, Optional database As String = "gestgare")
+        Using cn As New NpgsqlConnection("Host=localhost;Username=postgres;Pooling=false;Database=" & database)
+            cn.Open()
+            Call New NpgsqlCommand(sql, cn).ExecuteNonQuery()
+        End Using
+    End Sub
+
+    Public Function JetRighe(sql As String) As DataTable
+        Dim tabella As New DataTable
+        Using adattatore As New NpgsqlDataAdapter(sql, "Host=localhost;Username=postgres;Pooling=false;Database=gestgare")
+            adattatore.Fill(tabella)
+        End Using
+        Return tabella
+    End Function
+
+    ' A MySQL database of the live server (the licence code's, impostazioni, ep0001).
+    Public Sub My(sql As String, Optional database As String = Codice)
+        Using cn As New MySqlConnection("server=localhost;user id=root;SslMode=none;database=" & database)
+            cn.Open()
+            Call New MySqlCommand(sql, cn).ExecuteNonQuery()
+        End Using
+    End Sub
+
+    Public Function MyRighe(sql As String, Optional database As String = Codice) As DataTable
+        Dim tabella As New DataTable
+        Using adattatore As New MySqlDataAdapter(sql, "server=localhost;user id=root;SslMode=none;database=" & database)
+            adattatore.Fill(tabella)
+        End Using
+        Return tabella
+    End Function
+
+    ' Empties every table of the stand-ins.
+    Public Sub Svuota()
+        Jet("truncate programma, batterie, iscrizioni, risultati, classifiche, gruppiclassifiche, tabcartucce, tabfucili, tabspecialita")
+        For Each db In {"ep0001", "ep0001c", "elfipa"}
+            Jet("truncate nomi, risultati", db)
+        Next
+        For Each riga As DataRow In MyRighe("select table_schema, table_name from information_schema.tables where table_schema in ('" & Codice & "', 'impostazioni', 'ep0001')").Rows
+            My("truncate table " & riga(1).ToString, riga(0).ToString)
+        Next
+    End Sub
+
+    ' A competition in the window of the running ones: starts today, lasts two days.
+    Public Sub Gara(anno As String, gara As Integer, Optional specialita As String = "FO", Optional inizio As Integer = 0)
+        Jet(String.Format("insert into programma values ('{0}', {1}, 'Gran Premio {1}', 'TAV Esempio', '{2}', current_date + {3}, current_date + {3} + 1, 25, 'N')", anno, gara, specialita, inizio))
+    End Sub
+
+    ' The list rows the form shows, one text each.
+    Public Function Lista(forma As principale) As List(Of String)
+        Return forma.elaborazioni.Items.Cast(Of ListViewItem).Select(Function(r) String.Join(" | ", r.SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(s) s.Text))).ToList()
+    End Function
+End Module
