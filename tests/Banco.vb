@@ -72,6 +72,24 @@ Public Module Banco
         Jet(String.Format("insert into programma values ('{0}', {1}, 'Gran Premio {1}', 'TAV Esempio', '{2}', current_date + {3}, current_date + {3} + 1, 25, 'N')", anno, gara, specialita, inizio))
     End Sub
 
+    ' A registration of 2026 with its position and bib on day 1 (day 2: bib + 100).
+    Public Sub Tiratore(gara As Integer, progressivo As Integer, nome As String, posizione As Integer, pettorale As Integer)
+        Jet(String.Format("insert into iscrizioni (anno, gara, progressivo, reiscrizione, cognome_nome, categoria, qualifica, data_nascita, n_posizione1, n_posizione2, pettorale1, pettorale2) " &
+            "values ('2026', {0}, {1}, '0', '{2}', 'E', 'SSS', '', {3}, {3}, {4}, {4} + 100)", gara, progressivo, nome, posizione, pettorale))
+    End Sub
+
+    ' A squad of competition 2026/gara: the registrations in its slots 1 to 6, in series serie.
+    Public Sub Squadra(gara As Integer, giorno As Integer, campo As Integer, batteria As Integer, serie As String, orario As String, progressivi() As Integer,
+                       Optional flagNomi As Integer = 1, Optional flagRisultati As Integer = 0, Optional flagStato As Integer = 1)
+        Dim campi As String = "", valori As String = ""
+        For posto = 1 To progressivi.Length
+            campi &= String.Format(", progressivo{0}, reiscrizione{0}, serie{0}", posto)
+            valori &= String.Format(", {0}, '0', '{1}'", progressivi(posto - 1), serie)
+        Next
+        Jet(String.Format("insert into batterie (anno, gara, giorno, campo, batteria, serie, squadra, orario, flag_nomi, flag_risultati, flag_stato{0}) values ('2026', {1}, {2}, {3}, {4}, '{5}', {4}, '{6}', {7}, {8}, {9}{10})",
+            campi, gara, giorno, campo, batteria, serie, orario, flagNomi, flagRisultati, flagStato, valori))
+    End Sub
+
     ' The list rows the form shows, one text each.
     Public Function Lista(forma As principale) As List(Of String)
         Return forma.elaborazioni.Items.Cast(Of ListViewItem).Select(Function(r) String.Join(" | ", r.SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(s) s.Text))).ToList()
