@@ -12,8 +12,9 @@ Namespace Global.iText.Kernel.Geom
             Me.Rettangolo = rettangolo
         End Sub
 
+        ' Landscape: width and height swapped, as iText 7 does.
         Public Function Rotate() As PageSize
-            Return New PageSize(Rettangolo.Rotate())
+            Return New PageSize(New TS.Rectangle(Rettangolo.Height, Rettangolo.Width))
         End Function
     End Class
 End Namespace

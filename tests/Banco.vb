@@ -11,10 +11,15 @@ Imports Npgsql
 Public Module Banco
     Public Const Codice As String = "GG00001"
 
-    ' The form as Main makes it, with Load run on a setup.txt written here.
+    ' The form as Main makes it, with Load run on a setup.txt written here. Under dotnet test the
+    ' program's folder (Application.StartupPath) is the test host's: its data files go there too.
     Public Function NuovaForma(Optional sorgente As String = "E", Optional epMode As String = "0", Optional ep001c As String = "0", Optional elfipa As String = "C:\Elfipa\Elfipa.mdb") As principale
         IO.File.WriteAllLines(IO.Path.Combine(Application.StartupPath, "setup.txt"),
             {"C:\GestGare\GestGare.mdb", "C:\EP0001\EP0001.mdb", "C:\EP0001\EP0001C.mdb", elfipa, Codice, sorgente, epMode, ep001c})
+        For Each file In {"javatext.ttf", "DITTA-ESEMPIO.jpg"}
+            IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, file), IO.Path.Combine(Application.StartupPath, file), True)
+        Next
+        IO.Directory.CreateDirectory(IO.Path.Combine(Application.StartupPath, "csv"))
         Dim forma As New principale()
         Chiama(forma, "principale_Load", Nothing, EventArgs.Empty)
         Return forma

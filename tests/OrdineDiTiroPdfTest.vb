@@ -1,0 +1,72 @@
+' Issue 6: the shooting-order PDF (Button5 on a stopped service), its upload and its record.
+Public Class OrdineDiTiroPdfTest
+    Private Const Ftp As String = "/var/tmp/gglive/ftp/liveresults/odt/"
+
+    ' Competition 2026/1: two days, two fields, twelve shooters in squads of six.
+    Private Function Preparata() As principale
+        Svuota()
+        Gara("2026", 1)
+        Jet("insert into tabspecialita values ('FO', 'Fossa Olimpica')")
+        For n = 1 To 12
+            Tiratore(1, n, "TIRATORE " & n, ((n - 1) Mod 6) + 1, 10 + n)
+        Next
+        Squadra(1, 1, 1, 1, "1", "09.00", {1, 2, 3, 4, 5, 6})
+        Squadra(1, 1, 2, 2, "1", "09.00", {7, 8, 9, 10, 11, 12})
+        Squadra(1, 2, 1, 3, "4", "09.30", {7, 8, 9, 10, 11, 12})
+        Squadra(1, 2, 2, 4, "4", "09.30", {1, 2, 3, 4, 5, 6})
+        For Each file In IO.Directory.GetFiles(Ftp)
+            IO.File.Delete(file)
+        Next
+        Environment.CurrentDirectory = Application.StartupPath
+        Dim forma = NuovaForma()
+        Chiama(forma, "Button2_Click", Nothing, EventArgs.Empty)
+        Return forma
+    End Function
+
+    ' What a shell command prints.
+    Private Function Comando(riga As String) As String
+        Dim processo = Process.Start(New ProcessStartInfo("bash", "-c """ & riga & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim uscita = processo.StandardOutput.ReadToEnd()
+        processo.WaitForExit()
+        Return uscita
+    End Function
+
+    <Fact>
+    Public Sub Pdf_per_giorno_caricato_e_registrato()
+        Dim forma = Preparata()
+        Chiama(forma, "Button5_Click", Nothing, EventArgs.Empty)
+        For giorno = 1 To 2
+            Dim pdf = Codice & "-2026-1-" & giorno & ".pdf"
+            Dim testo = Comando("pdftotext -layout " & pdf & " -")   ' the PDF library here has no text extraction
+            For n = 1 To 12
+                Assert.Contains("TIRATORE " & n & " ", testo & " ")
+                Assert.Contains(If(giorno = 1, 10 + n, 110 + n).ToString, testo)
+            Next
+            Assert.Contains("Campo 1", testo)
+            Assert.Contains("Campo 2", testo)
+            Assert.Equal(IO.File.ReadAllBytes(pdf), IO.File.ReadAllBytes(Ftp & pdf))
+        Next
+        Assert.Equal({"1 " & Codice & "-2026-1-1.pdf", "2 " & Codice & "-2026-1-2.pdf"},
+                     MyRighe("select Giorno, Pdf from storicopdfodt where CodiceSocieta = '" & Codice & "' and Anno = 2026 and Gara = 1 order by Giorno", "impostazioni").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString & " " & r(1).ToString).ToArray())
+        Assert.Single(Banco.Lista(forma))
+    End Sub
+
+    <Fact>
+    Public Sub Ftp_spento_una_riga_in_lista_e_nessun_record()
+        Dim forma = Preparata()
+        Dim pid = Comando("pgrep -f 'pyftpdlib.*-p 21'").Trim()
+        Dim avvio = IO.File.ReadAllText("/proc/" & pid & "/cmdline").TrimEnd(ChrW(0)).Split(ChrW(0))
+        Comando("kill " & pid & "; sleep 1")
+        Try
+            Chiama(forma, "Button5_Click", Nothing, EventArgs.Empty)
+        Finally
+            Process.Start(New ProcessStartInfo(avvio(0), String.Join(" ", avvio.Skip(1))) With {.UseShellExecute = False, .RedirectStandardError = True})
+        End Try
+        Dim errori = Banco.Lista(forma).Skip(1).ToList()
+        Assert.Equal(2, errori.Count)
+        Assert.All(errori, Sub(riga) Assert.StartsWith("PDF Ordine di tiro | ", riga))
+        Assert.All(errori, Sub(riga) Assert.Contains("| ERROR - ", riga))
+        Assert.Empty(MyRighe("select * from storicopdfodt", "impostazioni").Rows)
+        Comando("sleep 1")
+    End Sub
+End Class
