@@ -405,6 +405,8 @@ Partial Public Class principale
                         myCommand.CommandType = CommandType.Text
                         myCommand.CommandText = xGioco
                         myAdapter.SelectCommand = myCommand
+                        ' Emptied first: Fill adds to a table of the same name, left by the previous competition.
+                        If ds.Tables.Contains("programmaep" & xprov) Then ds.Tables("programmaep" & xprov).Clear()
                         myAdapter.Fill(ds, "programmaep" & xprov)
 
                         If ds.Tables("programmaep" & xprov).Rows.Count > 0 Then
@@ -460,6 +462,8 @@ Partial Public Class principale
                                         myCommand.Parameters.Clear()
                                         myCommand.Parameters.AddWithValue("@serie", ds.Tables("programmaep" & xprov).Rows(0).Item("Serie").ToString)
                                         myAdapter.SelectCommand = myCommand
+                                        ' Emptied first: Fill adds to a table of the same name, left by the previous squad.
+                                        If ds.Tables.Contains("programmaepc" & xindice3) Then ds.Tables("programmaepc" & xindice3).Clear()
                                         myAdapter.Fill(ds, "programmaepc" & xindice3)
                                         myCommand.Parameters.Clear()
                                         If ds.Tables("programmaepc" & xindice3).Rows.Count > 0 Then

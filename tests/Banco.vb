@@ -46,7 +46,7 @@ Public Module Banco
     End Function
 
     ' A MySQL database of the live server (the licence code's, impostazioni, ep0001).
-    Public Sub My(sql As String, Optional database As String = Codice)
+    Public Sub Live(sql As String, Optional database As String = Codice)
         Using cn As New MySqlConnection("server=localhost;user id=root;SslMode=none;database=" & database)
             cn.Open()
             Call New MySqlCommand(sql, cn).ExecuteNonQuery()
@@ -68,7 +68,7 @@ Public Module Banco
             Jet("truncate nomi, risultati", db)
         Next
         For Each riga As DataRow In MyRighe("select table_schema, table_name from information_schema.tables where table_schema in ('" & Codice & "', 'impostazioni', 'ep0001')").Rows
-            My("truncate table " & riga(1).ToString, riga(0).ToString)
+            Live("truncate table " & riga(1).ToString, riga(0).ToString)
         Next
     End Sub
 
