@@ -27,7 +27,8 @@ create table risultati (Anno text, Gara int, Progressivo int, Reiscrizione text,
 create table classifiche (Anno text, Gara int, Cod_Gruppo int, Posizione int, Progressivo int, Reiscrizione text,
   Nome text, Descrizione text, Premiato int, N_Piattelli int, Totale int, Tot_Qualifica int, Tot_Finale int,
   Serie1 int, Serie2 int, Serie3 int, Serie4 int, Serie5 int, Serie6 int, Serie7 int, Serie8 int, SerieF int,
-  Barrage1 int, Barrage2 int, Barrage3 int, Americano1 int, Americano2 int, Americano3 int,
+  Barrage1 int default 0, Barrage2 int default 0, Barrage3 int default 0, Americano1 int default 0, Americano2 int default 0,
+  Americano3 int default 0,
   Progressivo1 int, Reiscrizione1 text, Progressivo2 int, Reiscrizione2 text, Progressivo3 int, Reiscrizione3 text,
   Progressivo4 int, Reiscrizione4 text, Progressivo5 int, Reiscrizione5 text, Progressivo6 int, Reiscrizione6 text);
 create table gruppiclassifiche (Anno text, Gara int, Gruppo int, Descrizione text, TipoFinale text);

@@ -10,6 +10,7 @@ Imports Npgsql
 ''' </summary>
 Public Module Banco
     Public Const Codice As String = "GG00001"
+    Private ultima As principale
 
     ' The form as Main makes it, with Load run on a setup.txt written here. Under dotnet test the
     ' program's folder (Application.StartupPath) is the test host's: its data files go there too.
@@ -20,8 +21,15 @@ Public Module Banco
             IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, file), IO.Path.Combine(Application.StartupPath, file), True)
         Next
         IO.Directory.CreateDirectory(IO.Path.Combine(Application.StartupPath, "csv"))
+        ' Application.DoEvents in the jobs would run the timers of this and earlier forms: the test
+        ' calls the handlers itself.
+        If ultima IsNot Nothing Then ultima.Dispose()
         Dim forma As New principale()
+        For Each timer In {forma.temporizzatore, forma.timerfast, forma.timerprogrammaiscrizioni, forma.timerclassifiche, forma.wd}
+            timer.Enabled = False
+        Next
         Chiama(forma, "principale_Load", Nothing, EventArgs.Empty)
+        ultima = forma
         Return forma
     End Function
 
