@@ -280,7 +280,7 @@ Partial Public Class principale
                         ' generazione del pdf
                         Dim pdffile As String = generale.codicelicenza & "-" & ds1.Tables(0).Rows(i).Item(0).ToString & "-" & ds1.Tables(0).Rows(i).Item(1).ToString & "-" & k.ToString & ".pdf"
 
-                        Dim writer As PdfWriter = New PdfWriter(pdffile)
+                        Dim writer As PdfWriter = New PdfWriter(Application.StartupPath & "\" & pdffile)
 
                         Dim pdf As PdfDocument = New PdfDocument(writer)
                         Dim document As iText.Layout.Document = New iText.Layout.Document(pdf)

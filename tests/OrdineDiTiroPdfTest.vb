@@ -17,7 +17,6 @@ Public Class OrdineDiTiroPdfTest
         For Each file In IO.Directory.GetFiles(Ftp)
             IO.File.Delete(file)
         Next
-        Environment.CurrentDirectory = Application.StartupPath
         Dim forma = NuovaForma()
         Chiama(forma, "Button2_Click", Nothing, EventArgs.Empty)
         Return forma
@@ -37,14 +36,15 @@ Public Class OrdineDiTiroPdfTest
         Chiama(forma, "Button5_Click", Nothing, EventArgs.Empty)
         For giorno = 1 To 2
             Dim pdf = Codice & "-2026-1-" & giorno & ".pdf"
-            Dim testo = Comando("pdftotext -layout " & pdf & " -")   ' the PDF library here has no text extraction
+            Dim percorso = IO.Path.Combine(Application.StartupPath, pdf)
+            Dim testo = Comando("pdftotext -layout '" & percorso & "' -")   ' the PDF library here has no text extraction
             For n = 1 To 12
                 Assert.Contains("TIRATORE " & n & " ", testo & " ")
                 Assert.Contains(If(giorno = 1, 10 + n, 110 + n).ToString, testo)
             Next
             Assert.Contains("Campo 1", testo)
             Assert.Contains("Campo 2", testo)
-            Assert.Equal(IO.File.ReadAllBytes(pdf), IO.File.ReadAllBytes(Ftp & pdf))
+            Assert.Equal(IO.File.ReadAllBytes(percorso), IO.File.ReadAllBytes(Ftp & pdf))
         Next
         Assert.Equal({"1 " & Codice & "-2026-1-1.pdf", "2 " & Codice & "-2026-1-2.pdf"},
                      MyRighe("select Giorno, Pdf from storicopdfodt where CodiceSocieta = '" & Codice & "' and Anno = 2026 and Gara = 1 order by Giorno", "impostazioni").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString & " " & r(1).ToString).ToArray())
