@@ -69,6 +69,11 @@ Public Module Banco
         Return tabella
     End Function
 
+    ' The rows of a live query, one text each (values apart by a blank, dates as yyyy-MM-dd).
+    Public Function Testi(sql As String) As String()
+        Return MyRighe(sql).Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray.Select(Function(v) If(TypeOf v Is Date, CDate(v).ToString("yyyy-MM-dd"), v.ToString)))).ToArray()
+    End Function
+
     ' Empties every table of the stand-ins.
     Public Sub Svuota()
         Jet("truncate programma, batterie, iscrizioni, risultati, classifiche, gruppiclassifiche, tabcartucce, tabfucili, tabspecialita")

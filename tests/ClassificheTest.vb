@@ -1,9 +1,5 @@
 ' Issue 8: individual and team rankings, as Button6 (and timerclassifiche) publishes them.
 Public Class ClassificheTest
-    Private Function Testi(sql As String) As String()
-        Return MyRighe(sql).Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).ToArray()
-    End Function
-
     ' Competition 2026/1 running today: group 0 (series, final, barrage, americano), group 1 with a
     ' final series, group 500 with a prize, team groups 300 and 301.
     Private Function Preparata() As principale

@@ -9,10 +9,6 @@ Public Class RisultatiTest
         Next
     End Sub
 
-    Private Function Testi(sql As String) As String()
-        Return MyRighe(sql).Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray.Select(Function(v) If(TypeOf v Is Date, CDate(v).ToString("yyyy-MM-dd"), v.ToString)))).ToArray()
-    End Function
-
     <Fact>
     Public Sub Il_tick_pubblica_ordine_di_tiro_e_azzera_i_flag()
         GaraConSquadre()
