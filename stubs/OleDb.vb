@@ -9,8 +9,6 @@ Imports Npgsql
 Namespace Global.System.Data.OleDb
 
     Public Class OleDbConnection
-        Implements IDisposable
-
         Friend ReadOnly Npg As NpgsqlConnection
 
         Public Sub New(stringa As String)
@@ -31,10 +29,6 @@ Namespace Global.System.Data.OleDb
 
         Public Sub Close()
             Npg.Close()
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Npg.Dispose()
         End Sub
     End Class
 

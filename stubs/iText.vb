@@ -103,7 +103,6 @@ Namespace Global.iText.Layout.Properties
     Public Enum HorizontalAlignment
         LEFT
         CENTER
-        RIGHT
     End Enum
 End Namespace
 
