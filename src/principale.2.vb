@@ -141,7 +141,7 @@ Partial Public Class principale
                 For importati = 0 To registroprogramma.Tables(0).Rows.Count - 1
                     ' Columns go by name, as in importa_societa; values keep their type.
                     Dim campi As String = ""
-                    Dim valorci As String = ""
+                    Dim valori As String = ""
                     Dim aggiorna As String = ""
                     comando = New MySqlCommand
                     For incolonna = 0 To registroprogramma.Tables(0).Columns.Count - 1
@@ -149,16 +149,16 @@ Partial Public Class principale
                         Dim nomeParametro As String = "@valore" & incolonna.ToString
                         If incolonna > 0 Then
                             campi = campi & " , "
-                            valorci = valorci & " , "
+                            valori = valori & " , "
                             aggiorna = aggiorna & " , "
                         End If
                         campi = campi & nomeColonna
-                        valorci = valorci & nomeParametro
+                        valori = valori & nomeParametro
                         aggiorna = aggiorna & nomeColonna & " = values(" & nomeColonna & ")"
                         comando.Parameters.AddWithValue(nomeParametro, registroprogramma.Tables(0).Rows(importati).Item(incolonna))
                     Next
                     With comando
-                        .CommandText = "insert into programma (" & campi & ") VALUES (" & valorci & ") ON DUPLICATE KEY UPDATE " & aggiorna
+                        .CommandText = "insert into programma (" & campi & ") VALUES (" & valori & ") ON DUPLICATE KEY UPDATE " & aggiorna
                         .Connection = connessioneMy
                     End With
                     comando.ExecuteNonQuery()

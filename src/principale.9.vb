@@ -155,6 +155,9 @@ Partial Public Class principale
                         cmd.CommandType = CommandType.Text
                         cmd.CommandText = sql
                         da1.SelectCommand = cmd
+                        If Not ds1.Tables("seriemax" & k.ToString) Is Nothing Then
+                            ds1.Tables("seriemax" & k.ToString).Rows.Clear()
+                        End If
                         da1.Fill(ds1, "seriemax" & k.ToString)
                         Dim xseri As String = ""
 

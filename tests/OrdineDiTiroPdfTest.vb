@@ -30,25 +30,60 @@ Public Class OrdineDiTiroPdfTest
         Return uscita
     End Function
 
+    ' The text of a day's PDF of competition 2026/gara, once the same file is on the FTP server.
+    Private Function TestoPdf(gara As Integer, giorno As Integer) As String
+        Dim pdf = Codice & "-2026-" & gara & "-" & giorno & ".pdf"
+        Dim percorso = IO.Path.Combine(Application.StartupPath, pdf)
+        Assert.Equal(IO.File.ReadAllBytes(percorso), IO.File.ReadAllBytes(Ftp & pdf))
+        Return Comando("pdftotext -layout '" & percorso & "' -")   ' the PDF library here has no text extraction
+    End Function
+
+    Private Function Registrati(gara As Integer) As String()
+        Return MyRighe("select Giorno, Pdf from storicopdfodt where CodiceSocieta = '" & Codice & "' and Anno = 2026 and Gara = " & gara & " order by Giorno", "impostazioni").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString & " " & r(1).ToString).ToArray()
+    End Function
+
     <Fact>
     Public Sub Pdf_per_giorno_caricato_e_registrato()
         Dim forma = Preparata()
         Chiama(forma, "Button5_Click", Nothing, EventArgs.Empty)
         For giorno = 1 To 2
-            Dim pdf = Codice & "-2026-1-" & giorno & ".pdf"
-            Dim percorso = IO.Path.Combine(Application.StartupPath, pdf)
-            Dim testo = Comando("pdftotext -layout '" & percorso & "' -")   ' the PDF library here has no text extraction
+            Dim testo = TestoPdf(1, giorno)
             For n = 1 To 12
                 Assert.Contains("TIRATORE " & n & " ", testo & " ")
                 Assert.Contains(If(giorno = 1, 10 + n, 110 + n).ToString, testo)
             Next
             Assert.Contains("Campo 1", testo)
             Assert.Contains("Campo 2", testo)
-            Assert.Equal(IO.File.ReadAllBytes(percorso), IO.File.ReadAllBytes(Ftp & pdf))
         Next
-        Assert.Equal({"1 " & Codice & "-2026-1-1.pdf", "2 " & Codice & "-2026-1-2.pdf"},
-                     MyRighe("select Giorno, Pdf from storicopdfodt where CodiceSocieta = '" & Codice & "' and Anno = 2026 and Gara = 1 order by Giorno", "impostazioni").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString & " " & r(1).ToString).ToArray())
+        Assert.Equal({"1 " & Codice & "-2026-1-1.pdf", "2 " & Codice & "-2026-1-2.pdf"}, Registrati(1))
         Assert.Single(Banco.Lista(forma))
+    End Sub
+
+    ' Issue 12: a second running competition whose squads are in other series than the first's.
+    ' Either may come first: each day's PDF of each holds its own shooters.
+    <Fact>
+    Public Sub Due_gare_ognuna_con_le_sue_serie()
+        Dim forma = Preparata()
+        Gara("2026", 2)
+        For n = 1 To 6
+            Tiratore(2, n, "SECONDO " & n, n, 50 + n)
+        Next
+        Squadra(2, 1, 1, 1, "A", "10.00", {1, 2, 3, 4, 5, 6})
+        Squadra(2, 2, 1, 2, "B", "10.00", {1, 2, 3, 4, 5, 6})
+        Chiama(forma, "Button5_Click", Nothing, EventArgs.Empty)
+        Assert.Single(Banco.Lista(forma))
+        For giorno = 1 To 2
+            Dim prima = TestoPdf(1, giorno), seconda = TestoPdf(2, giorno)
+            Assert.Contains("TIRATORE 12", prima)
+            Assert.DoesNotContain("SECONDO", prima)
+            For n = 1 To 6
+                Assert.Contains("SECONDO " & n & " ", seconda & " ")
+                Assert.Contains(If(giorno = 1, 50 + n, 150 + n).ToString, seconda)
+            Next
+            Assert.DoesNotContain("TIRATORE", seconda)
+        Next
+        Assert.Equal({"1 " & Codice & "-2026-1-1.pdf", "2 " & Codice & "-2026-1-2.pdf"}, Registrati(1))
+        Assert.Equal({"1 " & Codice & "-2026-2-1.pdf", "2 " & Codice & "-2026-2-2.pdf"}, Registrati(2))
     End Sub
 
     <Fact>
