@@ -280,6 +280,8 @@ Partial Public Class principale
                             Next j
                         Next rr
 
+                        ' A day with no squads yet has no page: its PDF would stop every later one.
+                        If dtxg.Rows.Count = 0 Then Continue For
                         ' generazione del pdf
                         Dim pdffile As String = generale.codicelicenza & "-" & ds1.Tables(0).Rows(i).Item(0).ToString & "-" & ds1.Tables(0).Rows(i).Item(1).ToString & "-" & k.ToString & ".pdf"
 

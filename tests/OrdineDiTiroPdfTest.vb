@@ -86,6 +86,20 @@ Public Class OrdineDiTiroPdfTest
         Assert.Equal({"1 " & Codice & "-2026-2-1.pdf", "2 " & Codice & "-2026-2-2.pdf"}, Registrati(2))
     End Sub
 
+    ' Issue 16: a competition whose second day has no squads yet.
+    <Fact>
+    Public Sub Un_giorno_senza_batterie_non_ferma_gli_altri()
+        Dim forma = Preparata()
+        Gara("2026", 2)
+        Tiratore(2, 1, "SECONDO 1", 1, 51)
+        Squadra(2, 1, 1, 1, "A", "10.00", {1})
+        Chiama(forma, "Button5_Click", Nothing, EventArgs.Empty)
+        Assert.Single(Banco.Lista(forma))
+        Assert.Contains("SECONDO 1", TestoPdf(2, 1))
+        Assert.Equal({"1 " & Codice & "-2026-1-1.pdf", "2 " & Codice & "-2026-1-2.pdf"}, Registrati(1))
+        Assert.Equal({"1 " & Codice & "-2026-2-1.pdf"}, Registrati(2))
+    End Sub
+
     <Fact>
     Public Sub Ftp_spento_una_riga_in_lista_e_nessun_record()
         Dim forma = Preparata()
