@@ -20,7 +20,7 @@ Partial Public Class principale
         aprimdbepc = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & XDataBaseEpC
         Dim Conn As New OleDb.OleDbConnection(aprimdb)
         ' mysql
-        Dim conngg As New MySql.Data.MySqlClient.MySqlConnection("server=db-server.example;database=" & generale.codicelicenza & ";user id=root;password=<password>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE")
+        Dim conngg As New MySql.Data.MySqlClient.MySqlConnection("server=db-server.example;database=" & generale.codicelicenza & ";user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE")
         ' xoral is the time shown on the error line in the processing list.
         Dim xoral As Date = Now
         ' This is opened explicitly because ExecuteNonQuery needs an open connection, while the
@@ -343,7 +343,7 @@ Partial Public Class principale
         Dim Conn As New OleDb.OleDbConnection(aprimdb)
 
         ' mysql
-        Dim conngg As New MySql.Data.MySqlClient.MySqlConnection("server=db-server.example;database=" & generale.codicelicenza & ";user id=root;password=<password>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE")
+        Dim conngg As New MySql.Data.MySqlClient.MySqlConnection("server=db-server.example;database=" & generale.codicelicenza & ";user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE")
 
         Dim xoral As Date = Now
         ' Opened explicitly because ExecuteNonQuery needs an open connection. It sits outside the

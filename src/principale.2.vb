@@ -39,7 +39,7 @@ Partial Public Class principale
 
         ' The database name is codicelicenza. With POOLING=FALSE, Close really ends the server
         ' connection.
-        stringaconnMy = "server=db.example;database=" & codicelicenza & ";user id=root;password=<password>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        stringaconnMy = "server=db.example;database=" & codicelicenza & ";user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
 
         connessioneMy = New MySqlConnection(stringaconnMy)
 
@@ -122,7 +122,7 @@ Partial Public Class principale
         data2 = Today.AddDays(2)
 
         connessione = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase)
-        connessioneMy = New MySqlConnection("server=db.example;database=" & codicelicenza & ";user id=root;password=<password>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE")
+        connessioneMy = New MySqlConnection("server=db.example;database=" & codicelicenza & ";user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE")
         Try
             selezione = "Select * from Programma where Data_Inizio >= #" & prepara_data_now(datameno2) & "# and Data_Inizio <= #" & prepara_data_now(data2) & "#"
             registroprogramma = New DataSet
@@ -206,7 +206,7 @@ Partial Public Class principale
 
         Dim dataultimo As Date
 
-        stringaconnMy = "server=db.example;database=" & codicelicenza & ";user id=root;password=<password>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        stringaconnMy = "server=db.example;database=" & codicelicenza & ";user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         connessioneMy = New MySqlConnection(stringaconnMy)
 
         Try
@@ -301,7 +301,7 @@ Partial Public Class principale
 
         Dim dataultimo As Date
 
-        stringaconnMy = "server=db.example;database=" & codicelicenza & ";user id=root;password=<password>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        stringaconnMy = "server=db.example;database=" & codicelicenza & ";user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
 
         connessioneMy = New MySqlConnection(stringaconnMy)
 
@@ -510,7 +510,7 @@ Partial Public Class principale
         dataelaboraz = Now
         connessione = New OleDbConnection(stringa_conn)
 
-        stringaconnMy = "server=db.example;database=impostazioni;user id=root;password=<password>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        stringaconnMy = "server=db.example;database=impostazioni;user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         connessioneMy = New MySqlConnection(stringaconnMy)
         Try
 

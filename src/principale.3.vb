@@ -27,7 +27,7 @@ Partial Public Class principale
 
         Dim j As Integer = 0
 
-        Dim connstringmysql As String = "server=dbserver.example;database=" + codicelicenza + ";user id=root;password=PASSWORD_PLACEHOLDER;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        Dim connstringmysql As String = "server=dbserver.example;database=" + codicelicenza + ";user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;AllowLoadLocalInfileInPath=" & IO.Path.Combine(Application.StartupPath, "csv") & ";POOLING=FALSE"
         Dim cmysql As New MySqlConnection(connstringmysql)
         Try
             Dim ds As New DataSet

@@ -15,9 +15,9 @@ Partial Public Class principale
         Dim sql, sql_delete As String
         Dim data_inizio, data_corrente As Date
         data_inizio = Now
-        ' The MySQL schema name is taken from generale.codicelicenza. allowLoadLocalInfile is
-        ' needed by the LOAD DATA LOCAL statements.
-        Dim stringa_di_connessione_mysql As String = "server=server.example;database=" & generale.codicelicenza & ";user id=root;password=YOUR_DB_PASSWORD;port=3306;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        ' The MySQL schema name is taken from generale.codicelicenza. The LOAD DATA LOCAL statements
+        ' may read only files in the csv folder (AllowLoadLocalInfileInPath).
+        Dim stringa_di_connessione_mysql As String = "server=server.example;database=" & generale.codicelicenza & ";user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;AllowLoadLocalInfileInPath=" & IO.Path.Combine(Application.StartupPath, "csv") & ";POOLING=FALSE"
         Dim cn_mysql As MySqlConnection = New MySqlConnection(stringa_di_connessione_mysql)
         Try
             Dim ds = New DataSet
@@ -169,7 +169,7 @@ Partial Public Class principale
                 file_serie.Close()
                 Dim cmd_load As MySqlCommand
                 Dim query_load As String
-                ' LOAD DATA LOCAL needs this server setting as well as allowLoadLocalInfile=True
+                ' LOAD DATA LOCAL needs this server setting as well as AllowLoadLocalInfileInPath
                 ' in the connection string. Changing a global variable needs a privilege on the
                 ' server account, and a failure here goes to the outer Catch and skips all three
                 ' loads.
@@ -258,7 +258,7 @@ Partial Public Class principale
         Dim sql As String
         Dim data_inizio, data_corrente As Date
         data_inizio = Now
-        Dim stringa_di_connessione_mysql As String = "server=server.example;database=" & generale.codicelicenza & ";user id=root;password=YOUR_DB_PASSWORD;port=3306;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        Dim stringa_di_connessione_mysql As String = "server=server.example;database=" & generale.codicelicenza & ";user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         Dim cn_mysql As MySqlConnection = New MySqlConnection(stringa_di_connessione_mysql)
         Try
             Dim ds = New DataSet
@@ -351,7 +351,7 @@ Partial Public Class principale
     Private Sub importa_gruppi_classifiche_squadre()
         Dim cn As OleDbConnection = New OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase)
         Dim data_inizio As Date = Now
-        Dim cn_mysql As MySqlConnection = New MySqlConnection("server=server.example;database=" & generale.codicelicenza & ";user id=root;password=YOUR_DB_PASSWORD;port=3306;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE")
+        Dim cn_mysql As MySqlConnection = New MySqlConnection("server=server.example;database=" & generale.codicelicenza & ";user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE")
         Try
             Dim ds = New DataSet
             Dim da = New OleDbDataAdapter

@@ -45,7 +45,7 @@ Partial Public Class principale
         elaborazione.Text = "Importazione risultati ..."
         Application.DoEvents()
 
-        Dim stringaconnessionedb As String = "server=dbhost.example;database=" & codicelicenza & ";user id=root;password=<password>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        Dim stringaconnessionedb As String = "server=dbhost.example;database=" & codicelicenza & ";user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         MyADOConnectiondb = New MySqlConnection(stringaconnessionedb)
 
         Try

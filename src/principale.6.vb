@@ -20,7 +20,7 @@ Partial Public Class principale
         Dim sottostringa As String
 
         elaborazione.Text = "Importazione risultati ..."
-        Dim strconn As String = "server=results-db.example;database=" & codicelicenza & ";user id=root;password=<DB_PASSWORD>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        Dim strconn As String = "server=results-db.example;database=" & codicelicenza & ";user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         Dim conn As New MySqlConnection(strconn)
         Dim adocmdMySql As MySqlDataAdapter
         Dim adosqlcomand As MySqlCommand

@@ -22,7 +22,7 @@ Partial Public Class principale
 
         elaborazione.Text = "Importazione risultati ..."
 
-        Dim connstring As String = "server=db.server.example;database=" & codicelicenza & ";user id=root;password=YOUR_PASSWORD;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        Dim connstring As String = "server=db.server.example;database=" & codicelicenza & ";user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         Dim conn1 As New MySqlConnection(connstring)
         Dim progressivorisultati As Long
 

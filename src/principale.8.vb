@@ -31,7 +31,7 @@ Partial Public Class principale
         Dim righedainserire As String = ""
         Dim connectionString As String  ' usata per vb.net e mysql
 
-        connectionString = "server=db-server.example;database=" & codicelicenza & ";user id=root;password=YOUR_PASSWORD;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        connectionString = "server=db-server.example;database=" & codicelicenza & ";user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
 
         Dim cn As New MySqlConnection(connectionString)
         Try
@@ -299,7 +299,7 @@ Partial Public Class principale
         Dim righedainserire As String = ""
         Dim connectionString As String  ' usata per vb.net e mysql
 
-        connectionString = "server=db-server.example;database=" & codicelicenza & ";user id=root;password=YOUR_PASSWORD;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        connectionString = "server=db-server.example;database=" & codicelicenza & ";user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;AllowLoadLocalInfileInPath=" & Application.StartupPath & ";POOLING=FALSE"
 
         Dim cn As New MySqlConnection(connectionString)
         Try
@@ -449,7 +449,7 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
     Private Sub aggiorna_stato_batteria()
         Dim cn As New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase)
         Dim begin_time As DateTime = Now
-        Dim cnMy As New MySqlConnection("server=db-server.example;database=" & codicelicenza & ";user id=root;password=YOUR_PASSWORD;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE")
+        Dim cnMy As New MySqlConnection("server=db-server.example;database=" & codicelicenza & ";user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE")
         Try
             Dim sql As String = "select batterie.anno, batterie.gara, batterie.giorno, batterie.campo, batterie.batteria, batterie.serie, batterie.flag_stato from batterie, programma" &
                 " where programma.anno = batterie.anno and programma.gara = batterie.gara and programma.data_inizio <= #" & prepara_data_now(Now) & "# and programma.data_fine >= #" & prepara_data_now(Now) & "#"

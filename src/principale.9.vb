@@ -439,11 +439,12 @@ Partial Public Class principale
                         'instaurazione connessione ftp
                         '************************************************
                         Dim serverFTP As System.Net.FtpWebRequest = System.Net.WebRequest.Create("ftp://live.gestgare.example/liveresults/odt/" & pdffile)
-                        Dim strConnBatch As String = "server=live.gestgare.example;database=impostazioni;user id=root;password=DB_PASSWORD;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+                        Dim strConnBatch As String = "server=live.gestgare.example;database=impostazioni;user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
                         Dim connBatch As New MySqlConnection(strConnBatch)
                         Try
                             serverFTP.Method = System.Net.WebRequestMethods.Ftp.UploadFile
-                            serverFTP.Credentials = New System.Net.NetworkCredential("administrator", "FTP_PASSWORD")
+                            serverFTP.Credentials = New System.Net.NetworkCredential(rigasetup(10), rigasetup(11))
+                            serverFTP.EnableSsl = True
 
                             Dim caricaFileLoc As Byte() = File.ReadAllBytes(Application.StartupPath & "\" & pdffile)
 

@@ -35,7 +35,8 @@ Partial Public Class principale
     ''' <summary>
     ''' Reads setup.txt beside the program, one value a line: the competition manager's database,
     ''' the EP0001 file, the EP0001 results file, the Elfipa database, the licence code, the live
-    ''' source (E, F or A), GloEPMode and GloEP001C.
+    ''' source (E, F or A), GloEPMode, GloEP001C, the live server's user and password, and the FTP
+    ''' server's user and password (read by odt_pdf).
     ''' </summary>
     Private Sub principale_Load(sender As Object, e As EventArgs) Handles Me.Load
         Dim righe() As String = IO.File.ReadAllLines(Application.StartupPath & "\setup.txt")
@@ -50,6 +51,8 @@ Partial Public Class principale
         GloSourceLive = rigasetup(5)
         GloEPMode = Val(rigasetup(6))
         GloEP001C = Val(rigasetup(7))
+        GloUser = rigasetup(8)
+        GloPsw = rigasetup(9)
         datameno2 = Today.AddDays(-2)
         data2 = Today.AddDays(2)
         CreateContextMenu()
@@ -359,7 +362,7 @@ Partial Public Class principale
     ''' per calendar day; every other operation is inserted on each call.
     ''' </summary>
     Private Sub scrivilogerrori(operazione As String, dataevento As DateTime, descrizione As String, esito As String)
-        Dim myconnectionstring As String = "server=live.results.example;database=" + "impostazioni" + ";user id=root;password=YOUR_DB_PASSWORD;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
+        Dim myconnectionstring As String = "server=live.results.example;database=" + "impostazioni" + ";user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         Dim myconnection As New MySqlConnection(myconnectionstring)
         Try
             myconnection.Open()

@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # STAND-IN servers for GestGare Live on this machine: PostgreSQL in place of the Jet files,
 # MariaDB in place of the live MySQL servers and the local EP0001, pyftpdlib in place of the FTP
-# server. Writes the /etc/hosts lines for the code's host names and loads empty schemas.
+# server (over TLS). Writes the /etc/hosts lines for the code's host names and loads empty schemas.
 # Run as root; it can be run again (databases are made anew).
 set -eu
 qui=$(cd "$(dirname "$0")/.." && pwd)
@@ -56,9 +56,29 @@ $mysql "$codice" < "$qui/src/schema/live.sql"
 $mysql impostazioni < "$qui/src/schema/impostazioni.sql"
 $mysql ep0001 < "$qui/src/schema/ep0001.sql"
 
-# FTP for the shooting-order PDFs.
-if ! pgrep -f "pyftpdlib.*-p 21" >/dev/null; then
-  (cd "$dati" && nohup /usr/bin/python3 -m pyftpdlib -i 127.0.0.1 -p 21 -u administrator -P FTP_PASSWORD \
-    -d "$dati/ftp" -w >"$dati/ftp.log" 2>&1 &)
+# FTP over TLS for the shooting-order PDFs, with the account of setup.txt (lines 11 and 12). Its
+# certificate is trusted system-wide, and by Mono through ca-certificates-mono.
+if [ ! -f "$dati/ftp.crt" ]; then
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj /CN=live.gestgare.example \
+    -addext subjectAltName=DNS:live.gestgare.example -keyout "$dati/ftp.key" -out "$dati/ftp.crt" 2>/dev/null
+fi
+cmp -s "$dati/ftp.crt" /usr/local/share/ca-certificates/gglive-ftp.crt || {
+  cp "$dati/ftp.crt" /usr/local/share/ca-certificates/gglive-ftp.crt; update-ca-certificates >/dev/null 2>&1; }
+cat > "$dati/ftps.py" <<'FINE'
+import sys
+from pyftpdlib.authorizers import DummyAuthorizer
+from pyftpdlib.handlers import TLS_FTPHandler
+from pyftpdlib.servers import FTPServer
+utente, parola, cartella, certificato, chiave = sys.argv[1:6]
+TLS_FTPHandler.authorizer = DummyAuthorizer()
+TLS_FTPHandler.authorizer.add_user(utente, parola, cartella, perm="elradfmwMT")
+TLS_FTPHandler.certfile, TLS_FTPHandler.keyfile = certificato, chiave
+TLS_FTPHandler.tls_control_required = TLS_FTPHandler.tls_data_required = True
+FTPServer(("127.0.0.1", 21), TLS_FTPHandler).serve_forever()
+FINE
+pkill -f "pyftpdlib.*-p 21" 2>/dev/null || true
+if ! pgrep -f "ftps.py" >/dev/null; then
+  (cd "$dati" && nohup /usr/bin/python3 "$dati/ftps.py" "$(sed -n 11p "$qui/src/setup.txt" | tr -d '\r')" \
+    "$(sed -n 12p "$qui/src/setup.txt" | tr -d '\r')" "$dati/ftp" "$dati/ftp.crt" "$dati/ftp.key" >"$dati/ftp.log" 2>&1 &)
 fi
 echo "stand-ins running: PostgreSQL (Jet), MariaDB (live, impostazioni, EP0001), FTP in $dati/ftp"

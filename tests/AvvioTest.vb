@@ -10,6 +10,7 @@ Public Class AvvioTest
         Assert.Equal("F", forma.GloSourceLive)
         Assert.Equal(1, forma.GloEPMode)
         Assert.Equal(1, forma.GloEP001C)
+        Assert.Equal({"root", "<password>"}, {forma.GloUser, forma.GloPsw})
         Assert.True(forma.oktemporizzatore)
         Assert.Equal(Today.AddDays(-2), forma.datameno2)
         Assert.Equal(Today.AddDays(2), forma.data2)

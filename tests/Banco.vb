@@ -16,7 +16,7 @@ Public Module Banco
     ' program's folder (Application.StartupPath) is the test host's: its data files go there too.
     Public Function NuovaForma(Optional sorgente As String = "E", Optional epMode As String = "0", Optional ep001c As String = "0", Optional elfipa As String = "C:\Elfipa\Elfipa.mdb") As principale
         IO.File.WriteAllLines(IO.Path.Combine(Application.StartupPath, "setup.txt"),
-            {"C:\GestGare\GestGare.mdb", "C:\EP0001\EP0001.mdb", "C:\EP0001\EP0001C.mdb", elfipa, Codice, sorgente, epMode, ep001c})
+            {"C:\GestGare\GestGare.mdb", "C:\EP0001\EP0001.mdb", "C:\EP0001\EP0001C.mdb", elfipa, Codice, sorgente, epMode, ep001c, "root", "<password>", "administrator", "FTP_PASSWORD"})
         For Each file In {"javatext.ttf", "DITTA-ESEMPIO.jpg"}
             IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, file), IO.Path.Combine(Application.StartupPath, file), True)
         Next
@@ -55,7 +55,7 @@ Public Module Banco
 
     ' A MySQL database of the live server (the licence code's, impostazioni, ep0001).
     Public Sub Live(sql As String, Optional database As String = Codice)
-        Using cn As New MySqlConnection("server=localhost;user id=root;SslMode=none;database=" & database)
+        Using cn As New MySqlConnection("server=localhost;user id=banco;SslMode=none;database=" & database)
             cn.Open()
             Call New MySqlCommand(sql, cn).ExecuteNonQuery()
         End Using
@@ -63,7 +63,7 @@ Public Module Banco
 
     Public Function MyRighe(sql As String, Optional database As String = Codice) As DataTable
         Dim tabella As New DataTable
-        Using adattatore As New MySqlDataAdapter(sql, "server=localhost;user id=root;SslMode=none;database=" & database)
+        Using adattatore As New MySqlDataAdapter(sql, "server=localhost;user id=banco;SslMode=none;database=" & database)
             adattatore.Fill(tabella)
         End Using
         Return tabella

@@ -103,7 +103,7 @@ Public Class OrdineDiTiroPdfTest
     <Fact>
     Public Sub Ftp_spento_una_riga_in_lista_e_nessun_record()
         Dim forma = Preparata()
-        Dim pid = Comando("pgrep -f 'pyftpdlib.*-p 21'").Trim()
+        Dim pid = Comando("pgrep -f ftps.py").Trim()
         Dim avvio = IO.File.ReadAllText("/proc/" & pid & "/cmdline").TrimEnd(ChrW(0)).Split(ChrW(0))
         Comando("kill " & pid & "; sleep 1")
         Try
