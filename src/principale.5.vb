@@ -91,6 +91,8 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
                 Dim statement_insert As String = ""
                 Dim statement_vuota As String = ""
                 Dim parametri_riga As New List(Of MySqlParameter)
+                ' Flag_Risultati resets, run once the results are on the server.
+                Dim azzeramenti As New List(Of System.Data.OleDb.OleDbCommand)
                 Dim posiz As Integer = 0
                 oradb = "00"
 
@@ -240,7 +242,7 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
                                 selectCOmmand1.Parameters.AddWithValue("@Batteria", selectdataset.Tables(0).Rows(i).Item(5))
                                 selectCOmmand1.Parameters.AddWithValue("@Serie", selectdataset.Tables(0).Rows(i).Item(7).ToString)
                                 selectCOmmand1.Parameters.AddWithValue("@Squadra", selectdataset.Tables(0).Rows(i).Item(9))
-                                selectCOmmand1.ExecuteNonQuery()
+                                azzeramenti.Add(selectCOmmand1)
                             End If
 
                         End If
@@ -266,6 +268,9 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
                     selectcommanddb.Parameters.AddRange(parametri_riga.ToArray())
                     selectcommanddb.ExecuteNonQuery()
                 End If
+                For Each azzeramento In azzeramenti
+                    azzeramento.ExecuteNonQuery()
+                Next
 
             End If
         Catch ex As Exception

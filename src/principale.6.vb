@@ -79,6 +79,8 @@ Partial Public Class principale
                 Dim orario_risultato As String
                 orario_risultato = Strings.Right(riga_data & Now.TimeOfDay.Hours.ToString, 2) & "." & Strings.Right("00" & Now.TimeOfDay.Minutes.ToString, 2)
                 adosqlcomand = New MySqlCommand()
+                ' Flag_Risultati resets, run once the results are on the server.
+                Dim azzeramenti As New List(Of OleDbCommand)
                 For riga = 0 To dsdati2.Tables(0).Rows.Count - 1
                     If conn.State = ConnectionState.Closed Then
                         conn.Open()
@@ -215,7 +217,7 @@ Partial Public Class principale
                     adoncomand2.Parameters.AddWithValue("@Batteria", dsdati2.Tables(0).Rows(riga)(5))
                     adoncomand2.Parameters.AddWithValue("@Serie", dsdati2.Tables(0).Rows(riga)(7).ToString)
                     adoncomand2.Parameters.AddWithValue("@Squadra", dsdati2.Tables(0).Rows(riga)(9))
-                    adoncomand2.ExecuteNonQuery()
+                    azzeramenti.Add(adoncomand2)
                 Next
                 strupdate = " ON DUPLICATE KEY UPDATE "
                 strupdate = strupdate & " Progressivo = values(progressivo) , ProgressivoIscr = values(progressivoiscr), Reiscrizione = values(reiscrizione) , "
@@ -232,6 +234,9 @@ Partial Public Class principale
                     adosqlcomand.Connection = conn
                     adosqlcomand.ExecuteNonQuery()
                 End If
+                For Each azzeramento In azzeramenti
+                    azzeramento.ExecuteNonQuery()
+                Next
 
 
             End If

@@ -76,6 +76,8 @@ Partial Public Class principale
                 Dim orario As String
                 Dim sql1 As String
                 Dim com1 As New MySqlCommand
+                ' Flag_Risultati resets, run once the results are on the server.
+                Dim azzeramenti As New List(Of OleDbCommand)
 
 
                 ' The run time is formatted as "HH.MM", so 9:05 gives "09.05". It is computed
@@ -216,10 +218,9 @@ Partial Public Class principale
                     com1.Parameters.AddWithValue(pr & "6", vstringarisultato.Length)
                     com1.Parameters.AddWithValue(pr & "7", dsNewPrototype.Tables(0).Rows(i)("flag_stato").ToString)
 
-                    ' Clears Flag_Risultati on the local squad row to mark it as sent. This runs
-                    ' for each row inside the loop, before the batched upsert is executed. Anno,
-                    ' Giorno and Serie are quoted as text, while Gara, Batteria and Squadra are
-                    ' written unquoted.
+                    ' Clears Flag_Risultati on the local squad row to mark it as sent, once the
+                    ' batched upsert below has run. Anno, Giorno and Serie are quoted as text,
+                    ' while Gara, Batteria and Squadra are written unquoted.
                     sSQL = "Update batterie set Flag_Risultati = 0 where Flag_Risultati = 1 "
                     sSQL = sSQL & " and Anno = """ & dsNewPrototype.Tables(0).Rows(i)(0).ToString & """ and "
                     sSQL = sSQL & " Gara = " & dsNewPrototype.Tables(0).Rows(i)(1).ToString & " and "
@@ -233,7 +234,7 @@ Partial Public Class principale
                         MyConn.Open()
                     End If
                     Dim command1 As OleDbCommand = New OleDbCommand(sSQL, MyConn)
-                    command1.ExecuteNonQuery()
+                    azzeramenti.Add(command1)
 
                 Next
                 ' A row that hits an existing unique key is overwritten with the new values, so
@@ -254,6 +255,9 @@ Partial Public Class principale
 
                 ' All result rows go in a single statement. Any failure jumps to the handler.
                 com1.ExecuteNonQuery()
+                For Each azzeramento In azzeramenti
+                    azzeramento.ExecuteNonQuery()
+                Next
             End If
 
         Catch ex As Exception

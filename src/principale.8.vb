@@ -80,6 +80,8 @@ Partial Public Class principale
             Dim squadra As String = ""
             Dim RisultatiRigaDB As String
             Dim parametririghe As New List(Of MySqlParameter)
+            ' Flag_Nomi resets, run once the rows are on the server.
+            Dim azzeramenti As New List(Of OleDbCommand)
 
             For ordinamento = 0 To ds.Tables(0).Rows.Count - 1
                 If cn.State = ConnectionState.Closed Then cn.Open()
@@ -250,7 +252,7 @@ Partial Public Class principale
                 Dim comando2 As New OleDbCommand
                 comando2.Connection = connessionerisultati
                 comando2.CommandText = sql
-                comando2.ExecuteNonQuery()
+                azzeramenti.Add(comando2)
 
                 squadra = ds.Tables(0).Rows(ordinamento)(9).ToString
             Next
@@ -258,14 +260,20 @@ Partial Public Class principale
             intestazione_riga &= " Progressivo = values(progressivo) , ProgressivoIscr = values(progressivoiscr) , Reiscrizione =  values(reiscrizione) , "
             intestazione_riga &= " Posizione =values(posizione) ,Pettorale =  values(pettorale) , "
             intestazione_riga &= " FlagStato =  values(flagstato) "
-            sql = RisultatiRigaDB & Microsoft.VisualBasic.Left(righedainserire, righedainserire.Length - 3) & intestazione_riga
+            ' No rows when every shooter's position is 0.
+            If righedainserire <> "" Then
+                sql = RisultatiRigaDB & Microsoft.VisualBasic.Left(righedainserire, righedainserire.Length - 3) & intestazione_riga
 
-            If cn.State = ConnectionState.Closed Then cn.Open()
-            Dim comando3 As New MySqlCommand(sql, cn)
-            For Each parametro As MySqlParameter In parametririghe
-                comando3.Parameters.Add(parametro)
+                If cn.State = ConnectionState.Closed Then cn.Open()
+                Dim comando3 As New MySqlCommand(sql, cn)
+                For Each parametro As MySqlParameter In parametririghe
+                    comando3.Parameters.Add(parametro)
+                Next
+                comando3.ExecuteNonQuery()
+            End If
+            For Each azzeramento In azzeramenti
+                azzeramento.ExecuteNonQuery()
             Next
-            comando3.ExecuteNonQuery()
 
 
             odt_pdf()

@@ -93,6 +93,45 @@ Public Class RisultatiTest
         Assert.Empty(Banco.Lista(forma))
     End Sub
 
+    ' Issue 16: while the live server refuses the rows, every squad stays to be sent.
+    <Fact>
+    Public Sub Un_invio_rifiutato_lascia_i_flag_al_prossimo_tick()
+        GaraConSquadre()
+        Squadra(1, 1, 1, 1, "1", "09.00", {1}, 1, 1)
+        Squadra(1, 2, 1, 2, "F", "15.00", {2}, 1, 1)
+        Squadra(1, 2, 1, 3, "A", "16.00", {3}, 1, 1)
+        Jet("update iscrizioni set n_posizionef = 1, pettoralef = 202 where progressivo = 2")
+        Jet("insert into risultati (anno, gara, progressivo, reiscrizione, serie1_1, buoni1, zeri1, serief_1, buonif, zerif, barrage) values " &
+            "('2026', 1, 1, '0', '1111111111111111111111111', 25, 0, null, null, null, null), ('2026', 1, 2, '0', null, null, null, '10', 1, 1, null), ('2026', 1, 3, '0', null, null, null, null, null, null, 2)")
+        Dim forma = NuovaForma()
+        Live("create trigger rifiuta before insert on risultatiriga for each row signal sqlstate '45000' set message_text = 'rifiutata'")
+        Try
+            Chiama(forma, "Temporizzatore_Tick", Nothing, EventArgs.Empty)
+        Finally
+            Live("drop trigger rifiuta")
+        End Try
+        Assert.NotEmpty(Banco.Lista(forma))
+        Assert.Equal({"1 1 1", "2 1 1", "3 1 1"}, JetRighe("select batteria, flag_nomi, flag_risultati from batterie order by batteria").Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).ToArray())
+        Chiama(forma, "Temporizzatore_Tick", Nothing, EventArgs.Empty)
+        Assert.Equal(0, JetRighe("select count(*) from batterie where flag_nomi <> 0 or flag_risultati <> 0").Rows(0)(0))
+        Assert.Equal({"1 " & StrDup(25, "1"c), "2 " & "10".PadRight(25), "3 11"}, Testi("select ProgressivoIscr, Piattelli from risultatiriga order by ProgressivoIscr"))
+    End Sub
+
+    ' Issue 16: a final squad whose shooters have no position yet sends no rows, and the PDF follows.
+    <Fact>
+    Public Sub Finale_senza_posizioni()
+        GaraConSquadre()
+        Jet("insert into tabspecialita values ('FO', 'Fossa Olimpica')")
+        Squadra(1, 1, 1, 1, "F", "15.00", {1, 2})
+        Dim forma = NuovaForma()
+        Chiama(forma, "leggi_risultati_new")
+        Assert.Empty(Banco.Lista(forma))
+        Assert.Equal({"1 F"}, Testi("select Batteria, Serie from risultatitestata"))
+        Assert.Empty(MyRighe("select * from risultatiriga").Rows)
+        Assert.Equal(0, JetRighe("select flag_nomi from batterie").Rows(0)(0))
+        Assert.Single(MyRighe("select * from storicopdfodt", "impostazioni").Rows)
+    End Sub
+
     <Fact>
     Public Sub Lo_stato_della_batteria_arriva_alle_sue_righe()
         GaraConSquadre()
