@@ -75,11 +75,11 @@ Partial Public Class principale
                     'Inserire su anagrafica gruppi
                     'inseriamo su gruppi classifiche per poi inserire le classifiche individuali
                     If ds.Tables(0).Rows(i)(2) >= 500 Then
-                        anno = Val(ds.Tables(0).Rows(i)(0))
-                        gara = Val(ds.Tables(0).Rows(i)(1))
+                        Dim annogruppo As Long = Val(ds.Tables(0).Rows(i)(0))
+                        Dim garagruppo As Long = Val(ds.Tables(0).Rows(i)(1))
 
                         ' If the group already exists, only its description is updated.
-                        query = "insert into gruppiclassifiche(anno, gara, gruppo, descrizione, TipoFinale) values(" & anno.ToString & " , " & gara.ToString & " , " & ds.Tables(0).Rows(i)(2).ToString & " , @descrizione, '')  ON DUPLICATE KEY UPDATE Descrizione = @descrizione"
+                        query = "insert into gruppiclassifiche(anno, gara, gruppo, descrizione, TipoFinale) values(" & annogruppo.ToString & " , " & garagruppo.ToString & " , " & ds.Tables(0).Rows(i)(2).ToString & " , @descrizione, '')  ON DUPLICATE KEY UPDATE Descrizione = @descrizione"
                         cmdmysql = New MySqlCommand(query, cmysql)
                         cmdmysql.Parameters.AddWithValue("@descrizione", CStr(ds.Tables(0).Rows(i)(25)))
                         cmdmysql.ExecuteNonQuery()
@@ -198,7 +198,7 @@ Partial Public Class principale
                 query = "select classifiche.Anno, classifiche.Gara,Cod_Gruppo, classifiche.Posizione, classifiche.Progressivo, classifiche.Reiscrizione,
                         SerieF
                         from classifiche, programma
-                        where not isnull(SerieF) and Cod_Gruppo < 300 and programma.anno = classifiche.anno and classifiche.gara = programma.gara
+                        where not isnull(SerieF) and Cod_Gruppo > 0 and Cod_Gruppo < 300 and programma.anno = classifiche.anno and classifiche.gara = programma.gara
                          and  programma.data_inizio <= #" & prepara_data_now(Now()) & "# and programma.data_fine >= #" & prepara_data_now(Now()) & "# order by classifiche.anno, classifiche.gara, cod_gruppo, Posizione   "
 
                 ' This reuses the same command and adapter, and the result lands in Tables(1).
@@ -230,7 +230,9 @@ Partial Public Class principale
                 fsRiga.Close()
 
                 ' The queued deletes run only now, after both files are written and just before
-                ' the bulk loads.
+                ' the bulk loads, in one transaction with them.
+                Dim transazione As MySqlTransaction = cmysql.BeginTransaction()
+                Dim caricato As Boolean = True
                 For i = 0 To j - 1
 
                     Dim cmdd As New MySqlCommand(cmdstammatricola(i), cmysql)
@@ -242,7 +244,7 @@ Partial Public Class principale
 
                     Dim codicetestata As String = "LOAD DATA LOW_PRIORITY  LOCAL INFILE '" + NomeFileCsvTestata.Replace("\", "/") + "' INTO TABLE classifichetestata FIELDS TERMINATED BY ';'  LINES TERMINATED BY '" & Environment.NewLine & "' ;"
                     ' Each load has its own Try, so a failed header load does not stop the row
-                    ' load. The deletes have already run by then.
+                    ' load. If either fails, the deletes are undone and the old standings stay.
                     Try
                         cmdmysql = New MySqlCommand(codicetestata, cmysql)
                         cmdmysql.ExecuteNonQuery()
@@ -252,6 +254,7 @@ Partial Public Class principale
                         itm.SubItems.Add(inizio.ToString)
                         itm.SubItems.Add("Importazione classifiche individuali")
                         itm.SubItems.Add("ERROR  LOAD LOCAL INFILE testata - " & ex.Message)
+                        caricato = False
                         Me.elaborazioni.Items.Add(itm)
                         ' The log entry is read back from the item just added, so the list and the
                         ' log hold the same text.
@@ -268,11 +271,13 @@ Partial Public Class principale
                         itm.SubItems.Add(inizio.ToString)
                         itm.SubItems.Add("Importazione classifiche individuali")
                         itm.SubItems.Add("ERROR LOAD LOCAL INFILE riga - " & ex.Message)
+                        caricato = False
                         Me.elaborazioni.Items.Add(itm)
                         scrivilogerrori(Me.elaborazioni.Items(Me.elaborazioni.Items.Count - 1).Text, CDate(Me.elaborazioni.Items(Me.elaborazioni.Items.Count - 1).SubItems(1).Text), Me.elaborazioni.Items(Me.elaborazioni.Items.Count - 1).SubItems(2).Text, Me.elaborazioni.Items(Me.elaborazioni.Items.Count - 1).SubItems(3).Text)
 
                     End Try
                 End If
+                If caricato Then transazione.Commit() Else transazione.Rollback()
 
                 cn.Close()
                 ' This is reached only when no exception escapes, and otherwise the CSV files stay

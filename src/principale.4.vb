@@ -45,6 +45,9 @@ Partial Public Class principale
             da.Fill(ds, "programma")
             If ds.Tables(0).Rows.Count > 0 Then
                 cn_mysql.Open()
+                ' The deletes and the loads below are one transaction.
+                Dim transazione As MySqlTransaction = cn_mysql.BeginTransaction()
+                Dim caricato As Boolean = True
                 Dim gara_1, anno_1 As Long
                 anno_1 = 0
                 gara_1 = 0
@@ -74,8 +77,7 @@ Partial Public Class principale
                         scrivi_gruppi_squadra(cn, cn_mysql, anno_1, gara_1)
                         ' These deletes run once per competition, before any file is loaded, so
                         ' the later loads replace its rows instead of adding to them. If a load
-                        ' below fails, that table holds no rows for the competition until the next
-                        ' successful run.
+                        ' below fails, they are undone and the old rows stay.
                         sql_delete = "delete from classifichetestatasquadra where Anno = " & anno_1.ToString & " and Gara = " & gara_1.ToString
                         Dim cmd_delete = New MySqlCommand(sql_delete, cn_mysql)
                         cmd_delete.ExecuteNonQuery()
@@ -180,7 +182,8 @@ Partial Public Class principale
                 query_load = "LOAD DATA LOW_PRIORITY  LOCAL INFILE '" +
                 nome_file.Replace("\", "/") & "' INTO TABLE classifichetestatasquadra FIELDS TERMINATED BY ';'  LINES TERMINATED BY '" & Environment.NewLine & "' ;"
                 ' Each load has its own Try, so a failure in one table is logged and the other two
-                ' loads still run. The files are deleted afterwards either way.
+                ' loads still run; all of them are committed only if none failed. The files are
+                ' deleted afterwards either way.
                 Try
                     cmd_load = New MySqlCommand(query_load, cn_mysql)
                     cmd_load.ExecuteNonQuery()
@@ -190,6 +193,7 @@ Partial Public Class principale
                     item_1.SubItems.Add(data_inizio.ToString)
                     item_1.SubItems.Add("Importazione classifiche testata")
                     item_1.SubItems.Add("ERROR LOAD LOCAL INFILE testata - " & ex_load.Message)
+                    caricato = False
                     elaborazioni.Items.Add(item_1)
                     ' The log receives the same four values just shown in the list: section, start
                     ' time, step and message.
@@ -209,6 +213,7 @@ Partial Public Class principale
                     item_1.SubItems.Add(data_inizio.ToString)
                     item_1.SubItems.Add("Importazione classifiche riga")
                     item_1.SubItems.Add("ERROR  LOAD LOCAL INFILE riga - " & ex_load.Message)
+                    caricato = False
                     elaborazioni.Items.Add(item_1)
                     scrivilogerrori(elaborazioni.Items(elaborazioni.Items.Count - 1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(2).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(3).Text)
                 End Try
@@ -225,9 +230,11 @@ Partial Public Class principale
                     item_1.SubItems.Add(data_inizio.ToString)
                     item_1.SubItems.Add("Importazione classifiche serie")
                     item_1.SubItems.Add("ERROR  LOAD LOCAL INFILE riga - " & ex_load.Message)
+                    caricato = False
                     elaborazioni.Items.Add(item_1)
                     scrivilogerrori(elaborazioni.Items(elaborazioni.Items.Count - 1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(2).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(3).Text)
                 End Try
+                If caricato Then transazione.Commit() Else transazione.Rollback()
 
                 File.Delete(nome_file)
                 File.Delete(nome_file_riga)

@@ -24,17 +24,20 @@ Public Class ClassificheTest
     <Fact>
     Public Sub Classifiche_individuali()
         Dim forma = Preparata()
+        ' Issue 16: competition 2026/3 has only a group from 500 up.
+        Gara("2026", 3)
+        Jet("insert into classifiche (anno, gara, cod_gruppo, posizione, progressivo, reiscrizione, descrizione, premiato, n_piattelli, totale) values ('2026', 3, 500, 1, 7, '0', 'PREMIO UNICO', 1, 25, 25)")
         Live("insert into classificheriga values (2026, 1, 99, '0', 1, 1, 1); insert into premi values (2026, 1, 500, 99, '0')")
         Chiama(forma, "Button6_Click", Nothing, EventArgs.Empty)
         Chiama(forma, "Button6_Click", Nothing, EventArgs.Empty)
-        Assert.Equal({"2026 1 500 TROFEO SOCI"}, Testi("select Anno, Gara, Gruppo, Descrizione from gruppiclassifiche"))
-        Assert.Equal({"2026 1 500 6 0"}, Testi("select * from premi"))
+        Assert.Equal({"2026 1 500 TROFEO SOCI", "2026 3 500 PREMIO UNICO"}, Testi("select Anno, Gara, Gruppo, Descrizione from gruppiclassifiche order by Gara"))
+        Assert.Equal({"2026 1 500 6 0", "2026 3 500 7 0"}, Testi("select * from premi order by Gara"))
         ' A non-numeric header value (Reiscrizione "A", a blank total) is sent as 0.
-        Assert.Equal({"2026 1 0 1 5 0 125 120 120 24", "2026 1 0 2 6 0 125 0 118 0", "2026 1 1 1 5 0 25 120 0 0", "2026 1 500 1 6 0 125 118 0 0"},
-                     Testi("select * from classifichetestata order by Cod_Gruppo, Posizione"))
+        Assert.Equal({"2026 1 0 1 5 0 125 120 120 24", "2026 1 0 2 6 0 125 0 118 0", "2026 1 1 1 5 0 25 120 0 0", "2026 1 500 1 6 0 125 118 0 0", "2026 3 500 1 7 0 25 25 0 0"},
+                     Testi("select * from classifichetestata order by Gara, Cod_Gruppo, Posizione"))
         ' Series "0" is sent, a blank one is not; barrage and americano "0" are skipped; SerieF of
-        ' group 0 is type 1 number 9, and the final series query adds it for every group below 300.
-        Assert.Equal({"5 1 1 25", "5 1 2 0", "5 1 7 24", "5 1 8 23", "5 1 9 21", "5 1 9 22", "5 1 9 22", "5 2 1 3", "5 3 2 2", "6 1 1 23"},
+        ' group 0 is type 1 number 9, and the final series query adds that of the other groups below 300.
+        Assert.Equal({"5 1 1 25", "5 1 2 0", "5 1 7 24", "5 1 8 23", "5 1 9 21", "5 1 9 22", "5 2 1 3", "5 3 2 2", "6 1 1 23"},
                      Testi("select Progressivo, Tipo, Numero, Valore from classificheriga order by Progressivo, Tipo, Numero, Valore"))
         Assert.Empty(IO.Directory.GetFiles(IO.Path.Combine(Application.StartupPath, "csv")))
         Assert.Empty(Banco.Lista(forma))
@@ -53,9 +56,14 @@ Public Class ClassificheTest
         Assert.Empty(Banco.Lista(forma))
     End Sub
 
+    ' The loads of a second publication fail: the first one's standings stay (issue 16).
     <Fact>
-    Public Sub Un_caricamento_fallito_non_ferma_gli_altri()
+    Public Sub Un_caricamento_fallito_lascia_le_classifiche_di_prima()
         Dim forma = Preparata()
+        Dim tabelle = {"classifichetestata", "classificheriga", "classifichetestatasquadra", "classificherigasquadra", "classificasquadraserie"}
+        Chiama(forma, "Button6_Click", Nothing, EventArgs.Empty)
+        Dim prima = tabelle.Select(Function(tabella) Testi("select * from " & tabella & " order by 1, 2, 3, 4, 5, 6")).ToArray()
+        Jet("update classifiche set totale = totale + 1, serie1 = serie1 + 1")
         ' The row tables refuse every row, so their loads fail.
         For Each tabella In {"classificheriga", "classificherigasquadra"}
             Live("create trigger rifiuta_" & tabella & " before insert on " & tabella & " for each row signal sqlstate '45000' set message_text = 'rifiutata'")
@@ -67,8 +75,7 @@ Public Class ClassificheTest
         Assert.Equal("Classifiche | Importazione classifiche individuali | ERROR LOAD LOCAL INFILE riga - rifiutata", String.Join(" | ", righe(0).Split("|"c).Where(Function(v, i) i <> 1).Select(Function(v) v.Trim)))
         Assert.Equal("Classifiche Squadra | Importazione classifiche riga | ERROR  LOAD LOCAL INFILE riga - rifiutata", String.Join(" | ", righe(1).Split("|"c).Where(Function(v, i) i <> 1).Select(Function(v) v.Trim)))
         Assert.Equal(2, MyRighe("select * from logerrorigglive", "impostazioni").Rows.Count)
-        Assert.Equal(4, MyRighe("select * from classifichetestata").Rows.Count)
-        Assert.Equal(2, MyRighe("select * from classifichetestatasquadra").Rows.Count)
-        Assert.Equal(3, MyRighe("select * from classificasquadraserie").Rows.Count)
+        Assert.Equal(prima, tabelle.Select(Function(tabella) Testi("select * from " & tabella & " order by 1, 2, 3, 4, 5, 6")).ToArray())
+        Assert.Equal(9, prima(1).Length)
     End Sub
 End Class
