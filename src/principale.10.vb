@@ -154,10 +154,12 @@ Partial Public Class principale
                                         myCommand.Parameters.Clear()
                                         myCommand.Parameters.AddWithValue("@serie", Table.Rows(0).Item("Serie").ToString)
                                         myAdapter.SelectCommand = myCommand
+                                        ' Emptied first: Fill adds to a table of the same name, left by the previous squad.
+                                        If ds.Tables.Contains("programmaepc" & xindice3) Then ds.Tables("programmaepc" & xindice3).Clear()
                                         myAdapter.Fill(ds, "programmaepc" & xindice3)
                                         myCommand.Parameters.Clear()
                                         If ds.Tables("programmaepc" & xindice3).Rows.Count > 0 Then
-                                            If ds.Tables("programmaepc" & xindice3).Rows(0).Item("Specialita") <> "" Then
+                                            If ds.Tables("programmaepc" & xindice3).Rows(0).Item("Specialita").ToString <> "" Then
                                                 ' The first two characters of Specialita, when
                                                 ' present, replace the discipline read from NOMI.
                                                 xdisc = Microsoft.VisualBasic.Left(CStr(ds.Tables("programmaepc" & xindice3).Rows(0).Item("Specialita")), 2)
@@ -169,7 +171,7 @@ Partial Public Class principale
                                                 Risultato = 25
                                             End If
 
-                                            If ds.Tables("programmaepc" & xindice3).Rows(0).Item("Piattelli") <> "" Then
+                                            If ds.Tables("programmaepc" & xindice3).Rows(0).Item("Piattelli").ToString <> "" Then
                                                 xppiatt = ds.Tables("programmaepc" & xindice3).Rows(0).Item("Piattelli")
                                             End If
                                         End If
@@ -184,7 +186,7 @@ Partial Public Class principale
                                         data.Fill(rilev)
 
                                         If rilev.Rows.Count > 0 Then
-                                            If rilev.Rows(0).Item("Specialita") <> "" Then
+                                            If rilev.Rows(0).Item("Specialita").ToString <> "" Then
                                                 xdisc = Microsoft.VisualBasic.Left(CStr(rilev.Rows(0).Item("Specialita")), 2)
                                             End If
                                             If Risultato = 0 And xdisc = "DT" Then
@@ -193,7 +195,7 @@ Partial Public Class principale
                                             If Risultato = 0 Then
                                                 Risultato = 25
                                             End If
-                                            If rilev.Rows(0).Item("Piattelli") <> "" Then
+                                            If rilev.Rows(0).Item("Piattelli").ToString <> "" Then
                                                 xppiatt = rilev.Rows(0).Item("Piattelli")
                                             End If
                                         End If
@@ -320,6 +322,7 @@ Partial Public Class principale
             End With
             Conn.Close()
         End Try
+        conngg.Close()
     End Sub
 
     ''' <summary>
@@ -467,7 +470,7 @@ Partial Public Class principale
                                         myAdapter.Fill(ds, "programmaepc" & xindice3)
                                         myCommand.Parameters.Clear()
                                         If ds.Tables("programmaepc" & xindice3).Rows.Count > 0 Then
-                                            If ds.Tables("programmaepc" & xindice3).Rows(0).Item("Specialita") <> "" Then
+                                            If ds.Tables("programmaepc" & xindice3).Rows(0).Item("Specialita").ToString <> "" Then
                                                 ' Specialita, when present, replaces the discipline
                                                 ' read from NOMI.
                                                 xdisc = Microsoft.VisualBasic.Left(CStr(ds.Tables("programmaepc" & xindice3).Rows(0).Item("Specialita")), 2)
@@ -482,7 +485,7 @@ Partial Public Class principale
                                                 Risultato = 25
                                             End If
 
-                                            If ds.Tables("programmaepc" & xindice3).Rows(0).Item("Piattelli") <> "" Then
+                                            If ds.Tables("programmaepc" & xindice3).Rows(0).Item("Piattelli").ToString <> "" Then
                                                 xppiatt = ds.Tables("programmaepc" & xindice3).Rows(0).Item("Piattelli")
                                             End If
                                         End If
@@ -500,7 +503,7 @@ Partial Public Class principale
                                         data.Fill(rilev)
 
                                         If rilev.Rows.Count > 0 Then
-                                            If rilev.Rows(0).Item("Specialita") <> "" Then
+                                            If rilev.Rows(0).Item("Specialita").ToString <> "" Then
                                                 xdisc = Microsoft.VisualBasic.Left(CStr(rilev.Rows(0).Item("Specialita")), 2)
                                             End If
                                             If Risultato = 0 And xdisc = "DT" Then
@@ -509,7 +512,7 @@ Partial Public Class principale
                                             If Risultato = 0 Then
                                                 Risultato = 25
                                             End If
-                                            If rilev.Rows(0).Item("Piattelli") <> "" Then
+                                            If rilev.Rows(0).Item("Piattelli").ToString <> "" Then
                                                 xppiatt = rilev.Rows(0).Item("Piattelli")
                                             End If
                                         End If
@@ -628,6 +631,7 @@ Partial Public Class principale
             If elfipa Then scrivilogerrori(xlista.Text, xoral, xlista.SubItems(2).Text, xlista.SubItems(3).Text)
             Conn.Close()
         End Try
+        conngg.Close()
     End Sub
 
     ' Elfipa (sources F and A) lays out line-ups and targets as EP0001 does (NOMI, RISULTATI), in

@@ -14,12 +14,16 @@ Public Class PiattelliLiveTest
         Dim forma = NuovaForma(sorgente, epMode, ep001c)
         Chiama(forma, "leggi_risultati_new")
         scrivi("insert into NOMI (Gara, Giorno, N_Campo, Batteria, Serie, Pettorale1, Pettorale2, Pettorale3, Pettorale4, Pettorale5, Pettorale6) values (1, 1, 1, 1, '1', 11, 12, 13, 0, 15, 16), (1, 1, 2, 2, '1', 17, 18, null, null, null, null)")
-        scrivi("insert into RISULTATI (Gara, N_Campo, Batteria, Pettorale, Serie, Piattelli) values (1, 1, 1, 11, '1', '1101'), (1, 1, 1, 12, '1', '0'), (1, 1, 1, 13, '1', '12x0'), (1, 1, 1, 14, '1', '1111'), (1, 1, 1, 15, '1', ''), (1, 2, 2, 17, '1', '111')")
+        scrivi("insert into RISULTATI (Gara, N_Campo, Batteria, Pettorale, Serie, Piattelli) values (1, 1, 1, 11, '1', '1101'), (1, 1, 1, 12, '1', '0'), (1, 1, 1, 13, '1', '12x0'), (1, 1, 1, 14, '1', '1111'), (1, 1, 1, 15, '1', ''), (1, 1, 1, 16, '1', null), (1, 2, 2, 17, '1', '111')")
         Return forma
     End Function
 
+    ' A blank Specialita or Piattelli is null, as in the scoring systems' files (issue 17).
     Private Sub Verifica(forma As principale)
         Chiama(forma, "timerfast_Tick", Nothing, EventArgs.Empty)
+        Threading.Thread.Sleep(300)
+        ' The tick closes its connection to the live server (setup's user).
+        Assert.Equal(0L, MyRighe("select count(*) from information_schema.processlist where user = 'root'").Rows(0)(0))
         Dim righe = MyRighe("select ProgressivoIscr, Piattelli, TotaleBuoni, RisultatoPrecedente, TotalePiattelli from risultatiriga order by ProgressivoIscr").Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)).ToArray()
         Assert.Equal({"1|" & "1101".PadRight(25) & "|3|20|4", "2|" & "0".PadRight(25) & "|0|0|1", "3|" & "1  0".PadRight(25) & "|1|0|2", "4||0|0|0", "5||0|0|0", "6||0|0|0",
                       "7|" & "111".PadRight(25) & "|3|0|3", "8||0|0|0"}, righe)
