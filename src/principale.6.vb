@@ -44,7 +44,7 @@ Partial Public Class principale
                 "risultati.SerieK_1,risultati.SerieK_2, risultati.BuoniK, risultati.ZeriK, risultati.SerieL_1, risultati.SerieL_2, risultati.BuoniL, risultati.ZeriL," & vbNewLine &
                 "risultati.SerieM_1, risultati.SerieM_2, risultati.BuoniM, risultati.ZeriM, risultati.SerieS_1, risultati.SerieS_2, risultati.BuoniS, risultati.ZeriS,risultati.SerieV_1," & vbNewLine &
                 "risultati.SerieV_2, risultati.BuoniV, risultati.ZeriV, iscrizioni.Pettorale1, risultati.PosizioneI, risultati.PosizioneJ, risultati.PosizioneL," & vbNewLine &
-                "risultati.PosizioneK, risultati.PosizioneM" & vbNewLine &
+                "risultati.PosizioneK, risultati.PosizioneM, risultati.PosizioneS, risultati.PosizioneV" & vbNewLine &
                 "From programma, batterie, iscrizioni, risultati Where" & vbNewLine &
                 "programma.Anno = batterie.anno And programma.Gara = batterie.gara And" & vbNewLine &
                 "programma.Anno = iscrizioni.anno And programma.Gara = iscrizioni.gara And" & vbNewLine &

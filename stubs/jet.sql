@@ -23,7 +23,8 @@ create table risultati (Anno text, Gara int, Progressivo int, Reiscrizione text,
   SerieJ_1 text, SerieJ_2 text, BuoniJ int, ZeriJ int, SerieK_1 text, SerieK_2 text, BuoniK int, ZeriK int,
   SerieL_1 text, SerieL_2 text, BuoniL int, ZeriL int, SerieM_1 text, SerieM_2 text, BuoniM int, ZeriM int,
   SerieS_1 text, SerieS_2 text, BuoniS int, ZeriS int, SerieV_1 text, SerieV_2 text, BuoniV int, ZeriV int,
-  PosizioneI int, PosizioneJ int, PosizioneK int, PosizioneL int, PosizioneM int, Barrage int, Americano1 int);
+  PosizioneI int, PosizioneJ int, PosizioneK int, PosizioneL int, PosizioneM int, PosizioneS int, PosizioneV int,
+  Barrage int, Americano1 int);
 create table classifiche (Anno text, Gara int, Cod_Gruppo int, Posizione int, Progressivo int, Reiscrizione text,
   Nome text, Descrizione text, Premiato int, N_Piattelli int, Totale int, Tot_Qualifica int, Tot_Finale int,
   Serie1 int, Serie2 int, Serie3 int, Serie4 int, Serie5 int, Serie6 int, Serie7 int, Serie8 int, SerieF int,

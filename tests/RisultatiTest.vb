@@ -68,11 +68,14 @@ Public Class RisultatiTest
     Public Sub Serie_finale()
         GaraConSquadre()
         Squadra(1, 2, 1, 1, "F", "15.00", {1, 2}, 0, 1)
+        Squadra(1, 2, 1, 2, "S", "16.00", {3}, 0, 1)
         Jet("update iscrizioni set n_posizionef = progressivo + 2, pettoralef = 200 + progressivo where progressivo <= 2")
         Jet("insert into risultati (anno, gara, progressivo, reiscrizione, serief_1, serief_2, buonif, zerif) values ('2026', 1, 1, '0', '110', 'A', 2, 1), ('2026', 1, 2, '0', '011', '', 2, 1)")
+        ' Issue 16: a series S takes its position from PosizioneS.
+        Jet("insert into risultati (anno, gara, progressivo, reiscrizione, series_1, buonis, zeris, posiziones) values ('2026', 1, 3, '0', '01', 1, 1, 1)")
         Dim forma = NuovaForma()
         Chiama(forma, "leggi_risultati_serie_non_numeriche")
-        Assert.Equal({"F 1 3 201 " & "110".PadRight(25) & "A 2 0 3", "F 2 4 202 " & "011".PadRight(25) & " 2 0 3"},
+        Assert.Equal({"F 1 3 201 " & "110".PadRight(25) & "A 2 0 3", "F 2 4 202 " & "011".PadRight(25) & " 2 0 3", "S 3 1 13 " & "01".PadRight(25) & " 1 0 2"},
                      Testi("select t.Serie, r.ProgressivoIscr, r.Posizione, r.Pettorale, r.Piattelli, r.TotaleBuoni, r.RisultatoPrecedente, r.TotalePiattelli from risultatiriga r join risultatitestata t on t.Progressivo = r.Progressivo order by r.ProgressivoIscr"))
         Assert.Equal(0, JetRighe("select count(*) from batterie where flag_risultati = 1").Rows(0)(0))
         Assert.Empty(Banco.Lista(forma))
