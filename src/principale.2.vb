@@ -573,7 +573,7 @@ Partial Public Class principale
         Catch ex As Exception
             MsgBox(ex.Message)
         End Try
-
+        If connessioneMy.State = ConnectionState.Open Then connessioneMy.Close()
 
     End Sub
 

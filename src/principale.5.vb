@@ -176,7 +176,7 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
                             selectcommanddb.Connection = MyADOConnectiondb
                             selectcommanddb.ExecuteNonQuery()
 
-                            comando = "Select progressivo from risultatitestata order by Progressivo DESC limit 0,1"
+                            comando = "Select LAST_INSERT_ID()"
                             selectdtadapterdb1 = New MySqlDataAdapter
                             selectdtadapterdb1.SelectCommand = New MySqlCommand(comando, MyADOConnectiondb)
                             selectdatatable = New System.Data.DataTable
@@ -283,6 +283,7 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
             elaborazioni.Items.Add(li)
             scrivilogerrori(elaborazioni.Items(elaborazioni.Items.Count - 1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(2).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(3).Text)
             MyADOConnectionExcel.Close()
+            If MyADOConnectiondb.State = ConnectionState.Open Then MyADOConnectiondb.Close()
             Exit Sub
         End Try
 

@@ -138,7 +138,7 @@ Partial Public Class principale
                         cmdrecord.CommandText = strsql
                         cmdrecord.Connection = conn
                         cmdrecord.ExecuteNonQuery()
-                        strsqlrecord = "Select progressivo from risultatitestata order by Progressivo DESC limit 0,1"
+                        strsqlrecord = "Select LAST_INSERT_ID()"
                         Dim adoappend2003 As New MySqlDataAdapter
                         adoappend2003.SelectCommand = New MySqlCommand(strsqlrecord, conn)
                         Dim tabellasqlrecord2 As New DataTable
@@ -249,6 +249,7 @@ Partial Public Class principale
             elaborazioni.Items.Add(risultati)
             scrivilogerrori(elaborazioni.Items(elaborazioni.Items.Count - 1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(2).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(3).Text)
             olconnessione.Close()
+            If conn.State = ConnectionState.Open Then conn.Close()
             Exit Sub
         End Try
         If conn.State = ConnectionState.Open Then

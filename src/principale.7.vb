@@ -160,10 +160,9 @@ Partial Public Class principale
                         command.Connection = conn1
                         command.ExecuteNonQuery()
 
-                        ' The new header's key is read back as the highest Progressivo in
-                        ' risultatitestata, so this relies on the insert above being the latest
-                        ' row.
-                        sSQL = "Select progressivo from risultatitestata order by Progressivo DESC limit 0,1"
+                        ' The new header's key is read back as the last one this connection
+                        ' inserted.
+                        sSQL = "Select LAST_INSERT_ID()"
                         Dim MyCommand3 As New MySqlDataAdapter
                         MyCommand3.SelectCommand = New MySqlCommand(sSQL, conn1)
 
@@ -271,6 +270,7 @@ Partial Public Class principale
             elaborazioni.Items.Add(lv1)
             Call scrivilogerrori(elaborazioni.Items(elaborazioni.Items.Count - 1).Text, CDate(elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(1).Text), elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(2).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(3).Text)
             MyConn.Close()
+            If conn1.State = ConnectionState.Open Then conn1.Close()
             Exit Sub
         End Try
 

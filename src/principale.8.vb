@@ -198,7 +198,7 @@ Partial Public Class principale
                     comando.Connection = cn
                     comando.ExecuteNonQuery()
 
-                    sql = "Select progressivo from risultatitestata order by Progressivo DESC limit 0,1"
+                    sql = "Select LAST_INSERT_ID()"
 
                     Dim adattatore2 As New MySqlDataAdapter
 
@@ -287,6 +287,7 @@ Partial Public Class principale
             elaborazioni.Items.Add(aggiungioggetto)
             scrivilogerrori(elaborazioni.Items(elaborazioni.Items.Count - 1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems.Item(1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems.Item(2).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems.Item(3).Text)
             connessionerisultati.Close()
+            If cn.State = ConnectionState.Open Then cn.Close()
             Exit Sub
         End Try
 

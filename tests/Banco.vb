@@ -74,6 +74,12 @@ Public Module Banco
         Return MyRighe(sql).Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray.Select(Function(v) If(TypeOf v Is Date, CDate(v).ToString("yyyy-MM-dd"), v.ToString)))).ToArray()
     End Function
 
+    ' The connections the program (setup's user) has left open on the live server.
+    Public Function ConnessioniAperte() As Long
+        Threading.Thread.Sleep(300)
+        Return MyRighe("select count(*) from information_schema.processlist where user = 'root'").Rows(0)(0)
+    End Function
+
     ' Empties every table of the stand-ins.
     Public Sub Svuota()
         Jet("truncate programma, batterie, iscrizioni, risultati, classifiche, gruppiclassifiche, tabcartucce, tabfucili, tabspecialita")

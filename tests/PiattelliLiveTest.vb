@@ -21,9 +21,7 @@ Public Class PiattelliLiveTest
     ' A blank Specialita or Piattelli is null, as in the scoring systems' files (issue 17).
     Private Sub Verifica(forma As principale)
         Chiama(forma, "timerfast_Tick", Nothing, EventArgs.Empty)
-        Threading.Thread.Sleep(300)
-        ' The tick closes its connection to the live server (setup's user).
-        Assert.Equal(0L, MyRighe("select count(*) from information_schema.processlist where user = 'root'").Rows(0)(0))
+        Assert.Equal(0, ConnessioniAperte())   ' issue 17
         Dim righe = MyRighe("select ProgressivoIscr, Piattelli, TotaleBuoni, RisultatoPrecedente, TotalePiattelli from risultatiriga order by ProgressivoIscr").Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)).ToArray()
         Assert.Equal({"1|" & "1101".PadRight(25) & "|3|20|4", "2|" & "0".PadRight(25) & "|0|0|1", "3|" & "1  0".PadRight(25) & "|1|0|2", "4||0|0|0", "5||0|0|0", "6||0|0|0",
                       "7|" & "111".PadRight(25) & "|3|0|3", "8||0|0|0"}, righe)

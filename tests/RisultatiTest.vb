@@ -114,6 +114,7 @@ Public Class RisultatiTest
             Live("drop trigger rifiuta")
         End Try
         Assert.NotEmpty(Banco.Lista(forma))
+        Assert.Equal(0, ConnessioniAperte())   ' issue 17: closed on the error path too
         Assert.Equal({"1 1 1", "2 1 1", "3 1 1"}, JetRighe("select batteria, flag_nomi, flag_risultati from batterie order by batteria").Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).ToArray())
         Chiama(forma, "Temporizzatore_Tick", Nothing, EventArgs.Empty)
         Assert.Equal(0, JetRighe("select count(*) from batterie where flag_nomi <> 0 or flag_risultati <> 0").Rows(0)(0))
