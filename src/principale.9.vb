@@ -319,7 +319,7 @@ Partial Public Class principale
                             Dim r1 As Boolean = True
                             Dim c1 As Integer = 0
                             Dim xkk As Long
-                            If k1 + 5 < arrSeq1 Then
+                            If k1 + 5 <= arrSeq1 Then
                                 xkk = 5
                             Else
                                 xkk = CLng(arrSeq1 - k1 + 1)
@@ -337,15 +337,15 @@ Partial Public Class principale
                                     Dim cell1 As Cell = New Cell()
                                     ' *****Fine Gestione inserimento logo
                                     If r1 = True And j <> 0 Then
-                                        Dim pc1 As Cell = New Cell(1, CInt(((dtxg.Columns.Count - 1) / 5) * 3)).Add(New Paragraph("==============================").SetFontSize(8))
+                                        Dim pc1 As Cell = New Cell(1, CInt(xkk * 3)).Add(New Paragraph("==============================").SetFontSize(8))
                                         pc1.SetBorder(iText.Layout.Borders.Border.NO_BORDER)
                                         table4.AddCell(pc1)
 
-                                        Dim pc2 As Cell = New Cell(1, CInt(((dtxg.Columns.Count - 1) / 5) * 3)).Add(New Paragraph("Ditta Esempio - GestGare Software per il tiro a volo").SetFontSize(8))
+                                        Dim pc2 As Cell = New Cell(1, CInt(xkk * 3)).Add(New Paragraph("Ditta Esempio - GestGare Software per il tiro a volo").SetFontSize(8))
                                         pc2.SetBorder(iText.Layout.Borders.Border.NO_BORDER)
                                         table4.AddCell(pc2)
 
-                                        Dim pc3 As Cell = New Cell(1, CInt(((dtxg.Columns.Count - 1) / 5) * 3)).Add(New Paragraph("Ordine di Tiro").SetFontSize(8))
+                                        Dim pc3 As Cell = New Cell(1, CInt(xkk * 3)).Add(New Paragraph("Ordine di Tiro").SetFontSize(8))
                                         pc3.SetBorder(iText.Layout.Borders.Border.NO_BORDER)
                                         table4.AddCell(pc3)
                                     End If
@@ -353,16 +353,16 @@ Partial Public Class principale
                                     table4.SetHorizontalAlignment(iText.Layout.Properties.HorizontalAlignment.LEFT)
                                     table4.SetFont(font)
                                     table4.SetFontSize(12)
-                                    Dim pc As Cell = New Cell(1, CInt(((dtxg.Columns.Count - 1) / 5) * 3)).Add(image.SetWidth(il))
+                                    Dim pc As Cell = New Cell(1, CInt(xkk * 3)).Add(image.SetWidth(il))
                                     pc.SetBorder(iText.Layout.Borders.Border.NO_BORDER)
                                     table4.AddCell(pc)
 
 
-                                    Dim pc5 As Cell = New Cell(1, CInt(((dtxg.Columns.Count - 1) / 5) * 3)).Add(New Paragraph(gara & " - " & manifestazione).SetFont(font).SetFixedLeading(10).SetFontSize(12))
+                                    Dim pc5 As Cell = New Cell(1, CInt(xkk * 3)).Add(New Paragraph(gara & " - " & manifestazione).SetFont(font).SetFixedLeading(10).SetFontSize(12))
                                     pc5.SetBorder(iText.Layout.Borders.Border.NO_BORDER)
 
                                     table4.AddCell(pc5)
-                                    Dim pc6 As Cell = New Cell(1, CInt(((dtxg.Columns.Count - 1) / 5) * 3)).Add(New Paragraph(specialita & " , Data Inizio: " & Strings.Left(dtInizio.ToString, 10) & ", Data Fine: " & Strings.Left(dtfine.ToString, 10) & ", Giorno: " & k.ToString))
+                                    Dim pc6 As Cell = New Cell(1, CInt(xkk * 3)).Add(New Paragraph(specialita & " , Data Inizio: " & Strings.Left(dtInizio.ToString, 10) & ", Data Fine: " & Strings.Left(dtfine.ToString, 10) & ", Giorno: " & k.ToString))
                                     pc6.SetBorder(iText.Layout.Borders.Border.NO_BORDER)
                                     table4.AddCell(pc6)
                                     Dim xkk1 As Long
@@ -388,7 +388,7 @@ Partial Public Class principale
                                     End If
                                     For s = 1 To xkk2 Step +1
                                         Dim p As Integer
-                                        p = 5 * s
+                                        p = 5 * (k1 + s - 1)
                                         Dim pc7 As Cell = New Cell(1, 3).Add(New Paragraph("Orario: " & dtxg.Rows(j).Item(0).ToString & ", Serie: " & dtxg.Rows(j).Item(p).ToString))
                                         pc7.SetBorderLeft(iText.Layout.Borders.Border.NO_BORDER)
                                         pc7.SetBorderRight(iText.Layout.Borders.Border.NO_BORDER)

@@ -100,6 +100,26 @@ Public Class OrdineDiTiroPdfTest
         Assert.Equal({"1 " & Codice & "-2026-2-1.pdf"}, Registrati(2))
     End Sub
 
+    ' Issues 16 and 17: six fields, five on the first page and the sixth on the second, each
+    ' with its own series at each time.
+    <Fact>
+    Public Sub Sei_campi_su_due_pagine()
+        Dim forma = Preparata()
+        Jet("delete from batterie")
+        For campo = 1 To 6
+            Squadra(1, 1, campo, campo, "1", If(campo = 6, "09.30", "09.00"), {campo})
+        Next
+        Chiama(forma, "Button5_Click", Nothing, EventArgs.Empty)
+        Dim pagine = TestoPdf(1, 1).Split(ChrW(12))
+        Assert.Contains("Campo 5", pagine(0))
+        Assert.DoesNotContain("Campo 6", pagine(0))
+        ' One row of the first page's table: the 09.00 squads of fields 1 to 5.
+        Assert.Contains(pagine(0).Split(ChrW(10)), Function(riga) Text.RegularExpressions.Regex.Matches(riga, "Orario: 09\.00, Serie: 1").Count = 5)
+        Assert.Contains("TIRATORE 6", pagine(1))
+        Assert.Contains("Orario: 09.30, Serie: 1", pagine(1))
+        Assert.DoesNotContain("Orario: 09.00, Serie: 1", pagine(1))
+    End Sub
+
     <Fact>
     Public Sub Ftp_spento_una_riga_in_lista_e_nessun_record()
         Dim forma = Preparata()
