@@ -333,7 +333,7 @@ programma.Anno = risultati.anno and risultati.Gara = iscrizioni.gara and
 (batterie.progressivo6 = iscrizioni.progressivo and batterie.reiscrizione6 = iscrizioni.reiscrizione))                                                                                                        
 and                                                                                                   
 risultati.progressivo = iscrizioni.progressivo and risultati.reiscrizione = iscrizioni.reiscrizione and
- programma.anno =  ""2019"" and Programma.gara = 44 and batterie.flag_nomi = 0 and (batterie.serie = """ & "1" & """ or
+ programma.data_inizio <= ? and programma.data_fine >= ? and batterie.flag_nomi = 0 and (batterie.serie = """ & "1" & """ or
 batterie.serie = """ & "2" & """ or batterie.serie = """ & "3" & """ or batterie.serie = """ & "4" & """ or batterie.serie = """ & "5" & """ or batterie.serie = """ & "6" & """ or
 batterie.serie = """ & "7" & """ or batterie.serie = """ & "8" & """)
 order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie.batteria, batterie.serie,  iscrizioni.Pettorale1, iscrizioni.Pettorale2, iscrizioni.Pettorale3, iscrizioni.pettoralef "
@@ -345,6 +345,9 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
             cmd.Connection = connessionerisultati
             cmd.CommandType = CommandType.Text
             cmd.CommandText = sql
+            ' The competitions running today.
+            cmd.Parameters.AddWithValue("@inizio", Today)
+            cmd.Parameters.AddWithValue("@fine", Today)
             da.SelectCommand = cmd
             da.Fill(ds, "programma")
 
@@ -379,7 +382,9 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
                     For indicedati As Integer = 18 To 21 ' i controlli da 18 a 21 sono tutti i campi relativi agli iscritti
                         righedainserire &= ds.Tables(0).Rows(ordinamento)(indicedati).ToString & ";"
                     Next
-                    For indicedati As Integer = 22 + 4 * (Val(ds.Tables(0).Rows(ordinamento)(7)) - 1) To (22 + 4 * (Val(ds.Tables(0).Rows(ordinamento)(7)) - 1) + 2)
+                    ' Series 1 to 6 take four columns each from 22, series 7 and 8 three each from 46.
+                    Dim primacolonna As Integer = IIf(Val(ds.Tables(0).Rows(ordinamento)(7)) < 7, 22 + 4 * (Val(ds.Tables(0).Rows(ordinamento)(7)) - 1), 46 + 3 * (Val(ds.Tables(0).Rows(ordinamento)(7)) - 7))
+                    For indicedati As Integer = primacolonna To primacolonna + 2
                         righedainserire &= ds.Tables(0).Rows(ordinamento)(indicedati).ToString & ";" 'colonne da 22 a 27 che danno i risultati
 
                     Next
