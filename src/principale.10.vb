@@ -23,13 +23,13 @@ Partial Public Class principale
         Dim conngg As New MySql.Data.MySqlClient.MySqlConnection("server=db-server.example;database=" & generale.codicelicenza & ";user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE")
         ' xoral is the time shown on the error line in the processing list.
         Dim xoral As Date = Now
-        ' This is opened explicitly because ExecuteNonQuery needs an open connection, while the
-        ' adapters' Fill calls open and close their own. It sits outside the Try, so a failure to
-        ' reach the server is not logged in the list and goes up to the caller.
-        conngg.Open()
         ' Any exception stops the whole run where it occurs and adds a single error line. Rows
         ' already updated stay updated, because no transaction wraps the updates.
         Try
+            ' This is opened explicitly because ExecuteNonQuery needs an open connection, while the
+            ' adapters' Fill calls open and close their own. A server out of reach is an error line
+            ' too, and the next tick tries again.
+            conngg.Open()
 
             Dim ds As New DataSet
             Dim myAdapter As New OleDb.OleDbDataAdapter
@@ -349,11 +349,11 @@ Partial Public Class principale
         Dim conngg As New MySql.Data.MySqlClient.MySqlConnection("server=db-server.example;database=" & generale.codicelicenza & ";user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE")
 
         Dim xoral As Date = Now
-        ' Opened explicitly because ExecuteNonQuery needs an open connection. It sits outside the
-        ' Try, so a connection failure is not logged and goes to the caller.
-        conngg.Open()
         ' One failure stops every remaining squad; rows updated before it stay updated.
         Try
+            ' Opened explicitly because ExecuteNonQuery needs an open connection; a connection
+            ' failure is logged as any other.
+            conngg.Open()
 
             Dim ds As New DataSet
             Dim myAdapter As New OleDb.OleDbDataAdapter

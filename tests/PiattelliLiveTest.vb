@@ -50,6 +50,25 @@ Public Class PiattelliLiveTest
         Verifica(Preparata(Sub(sql) Jet(sql, "elfipa"), "F"))
     End Sub
 
+    ' Issue 16: the live server out of reach for a tick: an error row, and the next tick reads again.
+    <Theory>
+    <InlineData("0")>
+    <InlineData("1")>
+    Public Sub Server_live_assente_il_tick_riprende(epMode As String)
+        Dim scrivi As Action(Of String) = Sub(sql) Jet(sql, "ep0001")
+        If epMode = "1" Then scrivi = Sub(sql) Live(sql, "ep0001")
+        Dim forma = Preparata(scrivi, epMode:=epMode)
+        generale.codicelicenza = "ASSENTE"
+        Try
+            Chiama(forma, "timerfast_Tick", Nothing, EventArgs.Empty)
+        Finally
+            generale.codicelicenza = Codice
+        End Try
+        Assert.Contains("ERROR - ", Assert.Single(Banco.Lista(forma)))
+        forma.elaborazioni.Items.Clear()
+        Verifica(forma)
+    End Sub
+
     <Fact>
     Public Sub DT_conta_cinquanta_piattelli()
         Dim forma = Preparata(Sub(sql) Jet(sql, "ep0001"))
