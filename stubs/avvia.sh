@@ -76,7 +76,6 @@ TLS_FTPHandler.certfile, TLS_FTPHandler.keyfile = certificato, chiave
 TLS_FTPHandler.tls_control_required = TLS_FTPHandler.tls_data_required = True
 FTPServer(("127.0.0.1", 21), TLS_FTPHandler).serve_forever()
 FINE
-pkill -f "pyftpdlib.*-p 21" 2>/dev/null || true
 if ! pgrep -f "ftps.py" >/dev/null; then
   (cd "$dati" && nohup /usr/bin/python3 "$dati/ftps.py" "$(sed -n 11p "$qui/src/setup.txt" | tr -d '\r')" \
     "$(sed -n 12p "$qui/src/setup.txt" | tr -d '\r')" "$dati/ftp" "$dati/ftp.crt" "$dati/ftp.key" >"$dati/ftp.log" 2>&1 &)
