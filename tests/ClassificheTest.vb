@@ -1,4 +1,4 @@
-' Issue 8: individual and team rankings, as Button6 (and timerclassifiche) publishes them.
+' Individual and team rankings, as Button6 (and timerclassifiche) publishes them.
 Public Class ClassificheTest
     ' Competition 2026/1 running today: group 0 (series, final, barrage, americano), group 1 with a
     ' final series, group 500 with a prize, team groups 300 and 301.
@@ -24,7 +24,7 @@ Public Class ClassificheTest
     <Fact>
     Public Sub Classifiche_individuali()
         Dim forma = Preparata()
-        ' Issue 16: competition 2026/3 has only a group from 500 up.
+        ' Competition 2026/3 has only a group from 500 up.
         Gara("2026", 3)
         Jet("insert into classifiche (anno, gara, cod_gruppo, posizione, progressivo, reiscrizione, descrizione, premiato, n_piattelli, totale) values ('2026', 3, 500, 1, 7, '0', 'PREMIO UNICO', 1, 25, 25)")
         Live("insert into classificheriga values (2026, 1, 99, '0', 1, 1, 1); insert into premi values (2026, 1, 500, 99, '0')")
@@ -56,7 +56,7 @@ Public Class ClassificheTest
         Assert.Empty(Banco.Lista(forma))
     End Sub
 
-    ' The loads of a second publication fail: the first one's standings stay (issue 16).
+    ' The loads of a second publication fail: the first one's standings stay.
     <Fact>
     Public Sub Un_caricamento_fallito_lascia_le_classifiche_di_prima()
         Dim forma = Preparata()

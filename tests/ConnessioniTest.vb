@@ -1,4 +1,4 @@
-' Issue 16: the live server is reached with the account of setup.txt, over TLS.
+' The live server is reached with the account of setup.txt, over TLS.
 Public Class ConnessioniTest
     <Fact>
     Public Sub I_lavori_usano_l_utente_di_setup_e_TLS()
@@ -23,7 +23,7 @@ Public Class ConnessioniTest
         ' Every connection but the tests' own: the user of setup.txt, over TLS.
         Dim accessi = Testi("select argument from mysql.general_log where command_type = 'Connect' and user_host not like '[banco]%'")
         Assert.All(accessi, Sub(accesso) Assert.Matches("^gglive@localhost on \w+ using SSL/TLS$", accesso))
-        Assert.Equal({"GG00001", "impostazioni"}, accessi.Select(Function(accesso) accesso.Split(" "c)(2)).Distinct().OrderBy(Function(db) db).ToArray())
+        Assert.Equal({Codice, "impostazioni"}, accessi.Select(Function(accesso) accesso.Split(" "c)(2)).Distinct().OrderBy(Function(db) db).ToArray())
         Assert.True(accessi.Length >= 12)
         Assert.Empty(Banco.Lista(forma))
     End Sub

@@ -1,4 +1,4 @@
-' Issue 9: the window's controls, the tray icon and the remote error log.
+' The window's controls, the tray icon and the remote error log.
 Public Class ControlliTest
     <Fact>
     Public Sub Stop_e_Start()

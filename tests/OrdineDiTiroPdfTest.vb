@@ -1,4 +1,4 @@
-' Issue 6: the shooting-order PDF (Button5 on a stopped service), its upload and its record.
+' The shooting-order PDF (Button5 on a stopped service), its upload and its record.
 Public Class OrdineDiTiroPdfTest
     Private Const Ftp As String = "/var/tmp/gglive/ftp/liveresults/odt/"
 
@@ -59,7 +59,7 @@ Public Class OrdineDiTiroPdfTest
         Assert.Single(Banco.Lista(forma))
     End Sub
 
-    ' Issue 12: a second running competition whose squads are in other series than the first's.
+    ' A second running competition whose squads are in other series than the first's.
     ' Either may come first: each day's PDF of each holds its own shooters.
     <Fact>
     Public Sub Due_gare_ognuna_con_le_sue_serie()
@@ -86,7 +86,7 @@ Public Class OrdineDiTiroPdfTest
         Assert.Equal({"1 " & Codice & "-2026-2-1.pdf", "2 " & Codice & "-2026-2-2.pdf"}, Registrati(2))
     End Sub
 
-    ' Issue 16: a competition whose second day has no squads yet.
+    ' A competition whose second day has no squads yet.
     <Fact>
     Public Sub Un_giorno_senza_batterie_non_ferma_gli_altri()
         Dim forma = Preparata()
@@ -100,8 +100,8 @@ Public Class OrdineDiTiroPdfTest
         Assert.Equal({"1 " & Codice & "-2026-2-1.pdf"}, Registrati(2))
     End Sub
 
-    ' Issues 16 and 17: six fields, five on the first page and the sixth on the second, each
-    ' with its own series at each time.
+    ' Six fields, five on the first page and the sixth on the second, each with its own series at
+    ' each time.
     <Fact>
     Public Sub Sei_campi_su_due_pagine()
         Dim forma = Preparata()

@@ -1,4 +1,4 @@
-' Issue 7: live targets from the scoring systems, as timerfast_Tick reads them every second.
+' Live targets from the scoring systems, as timerfast_Tick reads them every second.
 Public Class PiattelliLiveTest
     ' Two squads of competition 2026/1 on the live server (as the shooting order leaves them), and
     ' the scoring system's line-ups and target strings, written by scrivi (SQL, database).
@@ -18,10 +18,10 @@ Public Class PiattelliLiveTest
         Return forma
     End Function
 
-    ' A blank Specialita or Piattelli is null, as in the scoring systems' files (issue 17).
+    ' A blank Specialita or Piattelli is null, as in the scoring systems' files.
     Private Sub Verifica(forma As principale)
         Chiama(forma, "timerfast_Tick", Nothing, EventArgs.Empty)
-        Assert.Equal(0, ConnessioniAperte())   ' issue 17
+        Assert.Equal(0, ConnessioniAperte())
         Dim righe = MyRighe("select ProgressivoIscr, Piattelli, TotaleBuoni, RisultatoPrecedente, TotalePiattelli from risultatiriga order by ProgressivoIscr").Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)).ToArray()
         Assert.Equal({"1|" & "1101".PadRight(25) & "|3|20|4", "2|" & "0".PadRight(25) & "|0|0|1", "3|" & "1  0".PadRight(25) & "|1|0|2", "4||0|0|0", "5||0|0|0", "6||0|0|0",
                       "7|" & "111".PadRight(25) & "|3|0|3", "8||0|0|0"}, righe)
@@ -50,7 +50,7 @@ Public Class PiattelliLiveTest
         Verifica(Preparata(Sub(sql) Jet(sql, "elfipa"), "F"))
     End Sub
 
-    ' Issue 16: the live server out of reach for a tick: an error row, and the next tick reads again.
+    ' The live server out of reach for a tick: an error row, and the next tick reads again.
     <Theory>
     <InlineData("0")>
     <InlineData("1")>

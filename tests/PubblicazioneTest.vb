@@ -1,4 +1,4 @@
-' Issue 4: programme, registrations and ranking groups, as the timers run them.
+' Programme, registrations and ranking groups, as the timers run them.
 Public Class PubblicazioneTest
     Private Sub DueGare()
         Svuota()

@@ -1,4 +1,4 @@
-' Issue 5: shooting order, series results and squads' state, as the 10-second tick runs them.
+' Shooting order, series results and squads' state, as the 10-second tick runs them.
 Public Class RisultatiTest
     ' Competition 2026/1 running today for two days, two fields; registrations 1-8.
     Private Sub GaraConSquadre()
@@ -71,7 +71,7 @@ Public Class RisultatiTest
         Squadra(1, 2, 1, 2, "S", "16.00", {3}, 0, 1)
         Jet("update iscrizioni set n_posizionef = progressivo + 2, pettoralef = 200 + progressivo where progressivo <= 2")
         Jet("insert into risultati (anno, gara, progressivo, reiscrizione, serief_1, serief_2, buonif, zerif) values ('2026', 1, 1, '0', '110', 'A', 2, 1), ('2026', 1, 2, '0', '011', '', 2, 1)")
-        ' Issue 16: a series S takes its position from PosizioneS.
+        ' A series S takes its position from PosizioneS.
         Jet("insert into risultati (anno, gara, progressivo, reiscrizione, series_1, buonis, zeris, posiziones) values ('2026', 1, 3, '0', '01', 1, 1, 1)")
         Dim forma = NuovaForma()
         Chiama(forma, "leggi_risultati_serie_non_numeriche")
@@ -96,7 +96,7 @@ Public Class RisultatiTest
         Assert.Empty(Banco.Lista(forma))
     End Sub
 
-    ' Issue 16: while the live server refuses the rows, every squad stays to be sent.
+    ' While the live server refuses the rows, every squad stays to be sent.
     <Fact>
     Public Sub Un_invio_rifiutato_lascia_i_flag_al_prossimo_tick()
         GaraConSquadre()
@@ -114,14 +114,14 @@ Public Class RisultatiTest
             Live("drop trigger rifiuta")
         End Try
         Assert.NotEmpty(Banco.Lista(forma))
-        Assert.Equal(0, ConnessioniAperte())   ' issue 17: closed on the error path too
+        Assert.Equal(0, ConnessioniAperte())   ' closed on the error path too
         Assert.Equal({"1 1 1", "2 1 1", "3 1 1"}, JetRighe("select batteria, flag_nomi, flag_risultati from batterie order by batteria").Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).ToArray())
         Chiama(forma, "Temporizzatore_Tick", Nothing, EventArgs.Empty)
         Assert.Equal(0, JetRighe("select count(*) from batterie where flag_nomi <> 0 or flag_risultati <> 0").Rows(0)(0))
         Assert.Equal({"1 " & StrDup(25, "1"c), "2 " & "10".PadRight(25), "3 11"}, Testi("select ProgressivoIscr, Piattelli from risultatiriga order by ProgressivoIscr"))
     End Sub
 
-    ' Issue 16: a final squad whose shooters have no position yet sends no rows, and the PDF follows.
+    ' A final squad whose shooters have no position yet sends no rows, and the PDF follows.
     <Fact>
     Public Sub Finale_senza_posizioni()
         GaraConSquadre()
