@@ -7,7 +7,6 @@ Imports System.Text
 Imports iText.Kernel.Pdf
 Imports iText.Kernel.Geom
 Imports iText.Layout
-Imports iText.Kernel.Colors
 
 Partial Public Class principale
     Inherits System.Windows.Forms.Form

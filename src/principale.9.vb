@@ -15,7 +15,6 @@ Imports System.Net.Mail
 Imports iText.Kernel.Pdf
 Imports iText.Kernel.Font
 Imports iText.IO.Font.Constants
-Imports iText.Kernel.Colors
 Imports System.Net.WebResponse
 
 Partial Public Class principale
@@ -120,7 +119,6 @@ Partial Public Class principale
             Dim ds1 As New DataSet
             Dim da1 As New OleDbDataAdapter
             Dim cmd As New OleDbCommand
-            Dim dataoggi As DateTime = Now
             sql = "Select Anno, Gara, Denominazione1, Nome_Societa,tabspecialita.descrizione, data_inizio, data_fine "
             sql = sql & "from Programma, tabspecialita  "
             sql = sql & "where Gara_scorrere = " & Chr(34) & "N" & Chr(34) & " and tabspecialita.codice = programma.specialita and (programma.Data_Inizio >=#" & generale.prepara_data_now(datameno2) & "# and programma.Data_Inizio <= #" & generale.prepara_data_now(data2) & "#)"
@@ -291,7 +289,6 @@ Partial Public Class principale
                         Dim document As iText.Layout.Document = New iText.Layout.Document(pdf)
                         document.SetMargins(0, 36, 0, 36)
                         Dim font As PdfFont = PdfFontFactory.CreateFont(Application.StartupPath & "\javatext.ttf")
-                        Dim anglenum As PdfNumber = New PdfNumber(90)
                         '**********************************
                         'GESTIONE ROTAZIONE PAGINA
                         '**********************************
@@ -299,12 +296,6 @@ Partial Public Class principale
                         pdf.SetDefaultPageSize(iText.Kernel.Geom.PageSize.A4.Rotate())
                         '**********************************
 
-                        Dim pdfheader As Cell = (New Cell()).Add(New Paragraph("Copyrigth @ Ditta Esempio"))
-                        pdfheader.SetBackgroundColor(ColorConstants.BLUE)
-                        pdfheader.SetFontColor(ColorConstants.WHITE)
-                        Dim topTable As Table = (New Table(1)).UseAllAvailableWidth().AddCell(pdfheader)
-                        ' Create table and set width
-                        Dim table2 As Table = New Table(1)
 
 
                         Dim arrSeq1 As Long
@@ -334,7 +325,6 @@ Partial Public Class principale
                                     Dim fileSrc As String = Application.StartupPath & "\DITTA-ESEMPIO.jpg"
                                     Dim il As Single = 50
                                     Dim image As iText.Layout.Element.Image = New iText.Layout.Element.Image(iText.IO.Image.ImageDataFactory.Create(fileSrc))
-                                    Dim cell1 As Cell = New Cell()
                                     ' *****Fine Gestione inserimento logo
                                     If r1 = True And j <> 0 Then
                                         Dim pc1 As Cell = New Cell(1, CInt(xkk * 3)).Add(New Paragraph("==============================").SetFontSize(8))

@@ -19,21 +19,6 @@ Namespace Global.iText.Kernel.Geom
     End Class
 End Namespace
 
-Namespace Global.iText.Kernel.Colors
-    Public Class Color
-        Friend ReadOnly Colore As TS.BaseColor
-
-        Friend Sub New(colore As TS.BaseColor)
-            Me.Colore = colore
-        End Sub
-    End Class
-
-    Public Class ColorConstants
-        Public Shared ReadOnly BLUE As New Color(TS.BaseColor.Blue)
-        Public Shared ReadOnly WHITE As New Color(TS.BaseColor.White)
-    End Class
-End Namespace
-
 Namespace Global.iText.Kernel.Font
     Public Class PdfFont
         Friend ReadOnly Base As iTextSharp.text.pdf.BaseFont
@@ -57,11 +42,6 @@ Namespace Global.iText.Kernel.Pdf
 
         Public Sub New(percorso As String)
             Flusso = New FileStream(percorso, FileMode.Create)
-        End Sub
-    End Class
-
-    Public Class PdfNumber
-        Public Sub New(valore As Double)
         End Sub
     End Class
 
@@ -162,13 +142,7 @@ Namespace Global.iText.Layout.Element
         Friend ReadOnly Righe As Integer
         Friend ReadOnly Colonne As Integer
         Friend ReadOnly Contenuto As New List(Of Object)
-        Friend Sfondo As Kernel.Colors.Color
-        Friend ColoreTesto As Kernel.Colors.Color
         Friend Bordi As Integer = TS.Rectangle.BOX
-
-        Public Sub New()
-            Me.New(1, 1)
-        End Sub
 
         Public Sub New(righe As Integer, colonne As Integer)
             Me.Righe = righe
@@ -177,16 +151,6 @@ Namespace Global.iText.Layout.Element
 
         Public Function Add(elemento As Object) As Cell
             Contenuto.Add(elemento)
-            Return Me
-        End Function
-
-        Public Function SetBackgroundColor(colore As Kernel.Colors.Color) As Cell
-            Sfondo = colore
-            Return Me
-        End Function
-
-        Public Function SetFontColor(colore As Kernel.Colors.Color) As Cell
-            ColoreTesto = colore
             Return Me
         End Function
 
@@ -218,10 +182,6 @@ Namespace Global.iText.Layout.Element
             NumeroColonne = colonne
         End Sub
 
-        Public Function UseAllAvailableWidth() As Table
-            Return Me
-        End Function
-
         Public Function AddCell(cella As Cell) As Table
             Celle.Add(cella)
             Return Me
@@ -248,7 +208,6 @@ Namespace Global.iText.Layout.Element
             tabella.HorizontalAlignment = If(Allineamento = Properties.HorizontalAlignment.LEFT, TS.Element.ALIGN_LEFT, TS.Element.ALIGN_CENTER)
             For Each cella In Celle
                 Dim pdfcella As New iTextSharp.text.pdf.PdfPCell With {.Colspan = cella.Colonne, .Rowspan = cella.Righe, .Border = cella.Bordi}
-                If cella.Sfondo IsNot Nothing Then pdfcella.BackgroundColor = cella.Sfondo.Colore
                 For Each elemento In cella.Contenuto
                     If TypeOf elemento Is Image Then
                         Dim immagine = TS.Image.GetInstance(CType(elemento, Image).Dati.Contenuto)
@@ -258,8 +217,7 @@ Namespace Global.iText.Layout.Element
                         Dim paragrafo = CType(elemento, Paragraph)
                         Dim carattereCella = If(paragrafo.Carattere, Carattere)
                         Dim dimensioneCella = If(paragrafo.Dimensione > 0, paragrafo.Dimensione, Dimensione)
-                        Dim colore = If(cella.ColoreTesto IsNot Nothing, cella.ColoreTesto.Colore, TS.BaseColor.Black)
-                        Dim font = If(carattereCella IsNot Nothing, New TS.Font(carattereCella.Base, dimensioneCella, TS.Font.NORMAL, colore), New TS.Font(TS.Font.HELVETICA, dimensioneCella, TS.Font.NORMAL, colore))
+                        Dim font = If(carattereCella IsNot Nothing, New TS.Font(carattereCella.Base, dimensioneCella), New TS.Font(TS.Font.HELVETICA, dimensioneCella))
                         Dim testo As New TS.Paragraph(paragrafo.Testo, font)
                         If paragrafo.Interlinea > 0 Then testo.SetLeading(paragrafo.Interlinea, 0)
                         pdfcella.AddElement(testo)
