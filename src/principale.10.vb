@@ -13,7 +13,6 @@ Partial Public Class principale
         Dim aprimdb As String
         Dim aprimdbep As String
         Dim aprimdbepc As String
-        Dim xora As Date = Now
         Dim str As String
         aprimdb = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase
         aprimdbep = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBaseEp
@@ -96,11 +95,9 @@ Partial Public Class principale
 
                         If Table.Rows.Count > 0 Then
 
-                            Dim xgara As Integer = Table.Rows(0).Item("Giorno")
                             xcampo = Table.Rows(0).Item("N_Campo")
                             xbatteria = Table.Rows(0).Item("Batteria")
                             Dim xdisc As String = Table.Rows(0).Item("Disc")
-                            Dim xFstato As Integer = ds.Tables("programma" & xindseq.ToString).Rows(xprov).Item("Flag_Stato")
                             ' A squad has up to six positions. Position n ties NOMI.Pettorale{n}
                             ' to BATTERIE's BuoniPrec{n}, Progressivo{n} and Reiscrizione{n}, and
                             ' to risultatiriga.Posizione.
@@ -336,7 +333,6 @@ Partial Public Class principale
         Dim aprimdbepc As String
         Dim elfipa As Boolean = (operazione = "Elfipa")
 
-        Dim xora As Date = Now
         Dim str As String
 
         aprimdb = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase
@@ -413,11 +409,9 @@ Partial Public Class principale
                         myAdapter.Fill(ds, "programmaep" & xprov)
 
                         If ds.Tables("programmaep" & xprov).Rows.Count > 0 Then
-                            Dim xgara As Integer = ds.Tables("programmaep" & xprov).Rows(0).Item("Giorno")
                             xcampo = ds.Tables("programmaep" & xprov).Rows(0).Item("N_Campo")
                             xbatteria = ds.Tables("programmaep" & xprov).Rows(0).Item("Batteria")
                             Dim xdisc As String = ds.Tables("programmaep" & xprov).Rows(0).Item("Disc")
-                            Dim xFstato As Integer = ds.Tables("programma" & xindseq.ToString).Rows(xprov).Item("Flag_Stato")
 
 
                             ' Position n links Pettorale{n}, BuoniPrec{n}, Progressivo{n},

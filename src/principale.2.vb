@@ -10,32 +10,22 @@ Partial Public Class principale
     ''' </summary>
     Private Sub leggi_cartucce()
         Dim stringa_conn As String
-        Dim tabella As DataTable
-        Dim programma As String
         Dim selezione As String
         Dim connessione As OleDbConnection
         Dim parametri As OleDbCommand
         Dim selezionati As OleDbDataAdapter
         Dim registroprogramma As DataSet
         Dim importati As Integer
-        Dim campi As String
         Dim comando As MySqlCommand
         Dim connessioneMy As MySqlConnection
         Dim stringaconnMy As String
-        Dim dataelaboraz As Date
-        Dim parametriMy As MySqlCommand
 
         elaborazione.Text = "Importazione cartucce in corso..."
         ' Lets the label repaint before the blocking import starts.
         Application.DoEvents()
 
         stringa_conn = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase
-        dataelaboraz = Now
         connessione = New OleDbConnection(stringa_conn)
-        dataelaboraz = Now
-
-
-        Dim dataultimo As Date
 
         ' The database name is codicelicenza. With POOLING=FALSE, Close really ends the server
         ' connection.
@@ -64,11 +54,8 @@ Partial Public Class principale
             ' Fill opens the closed Jet connection itself and closes it again when done.
             selezionati.Fill(registroprogramma, "programma")
 
-            Dim Codice As String
             If registroprogramma.Tables(0).Rows.Count > 0 Then
                 For importati = 0 To registroprogramma.Tables(0).Rows.Count - 1
-                    dataultimo = Nothing
-                    Codice = ""
                     selezione = "Insert into cartucce (Codice, Descrizione) Values (@Codice , @Descrizione) "
                     ' Re-running the import updates Descrizione on an existing key instead of
                     ' failing.
@@ -184,15 +171,12 @@ Partial Public Class principale
     ''' </summary>
     Private Sub leggi_fucili()
         Dim stringa_conn As String
-        Dim tabella As DataTable
-        Dim programma As String
         Dim selezione As String
         Dim connessione As OleDbConnection
         Dim parametri As OleDbCommand
         Dim selezionati As OleDbDataAdapter
         Dim registroprogramma As DataSet
         Dim importati As Integer
-        Dim campi As String
         Dim comando As MySqlCommand
         Dim connessioneMy As MySqlConnection
         Dim stringaconnMy As String
@@ -201,10 +185,7 @@ Partial Public Class principale
         Application.DoEvents()
 
         stringa_conn = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase
-        Dim dataelaboraz = Now
         connessione = New OleDbConnection(stringa_conn)
-
-        Dim dataultimo As Date
 
         stringaconnMy = "server=db.example;database=" & codicelicenza & ";user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         connessioneMy = New MySqlConnection(stringaconnMy)
@@ -225,12 +206,9 @@ Partial Public Class principale
             selezionati.SelectCommand = parametri
             selezionati.Fill(registroprogramma, "programma")
 
-            Dim Codice As String
             If registroprogramma.Tables(0).Rows.Count > 0 Then
                 connessioneMy.Open()
                 For importati = 0 To registroprogramma.Tables(0).Rows.Count - 1
-                    dataultimo = Nothing
-                    Codice = ""
                     selezione = "Insert into fucili (Codice, Descrizione) Values (@Codice , @Descrizione)"
                     selezione = selezione & " ON DUPLICATE KEY UPDATE Descrizione = @Descrizione"
 
@@ -264,21 +242,15 @@ Partial Public Class principale
     ''' </summary>
     Private Sub leggi_iscrizioni()
         Dim stringa_conn As String
-        Dim tabella As DataTable
         Dim programma As String
         Dim selezione As String
         Dim connessione As OleDbConnection
         Dim parametri As OleDbCommand
         Dim selezionati As OleDbDataAdapter
         Dim registroprogramma As DataSet
-        Dim importati As Integer
-        Dim campi As String
         Dim comando As MySqlCommand
         Dim connessioneMy As MySqlConnection
         Dim stringaconnMy As String
-        Dim dataelaboraz As Date
-        Dim parametriMy As MySqlCommand
-        Dim SelectiMySql As String
         Dim InsertMySql As String
         Dim InsertIscrClassSpec As String = ""
         Dim UpdateMySql As String = ""
@@ -295,11 +267,8 @@ Partial Public Class principale
         Application.DoEvents()
 
         stringa_conn = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase
-        dataelaboraz = Now
         connessione = New OleDbConnection(stringa_conn)
 
-
-        Dim dataultimo As Date
 
         stringaconnMy = "server=db.example;database=" & codicelicenza & ";user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
 
@@ -491,7 +460,6 @@ Partial Public Class principale
     ''' </summary>
     Private Sub importa_societa()
         Dim stringa_conn As String
-        Dim tabella As DataTable
         Dim programma As String
         Dim selezione As String
         Dim connessione As OleDbConnection
@@ -499,15 +467,11 @@ Partial Public Class principale
         Dim selezionati As OleDbDataAdapter
         Dim registroprogramma As DataSet
         Dim importati As Integer
-        Dim campi As String
         Dim comando As MySqlCommand
         Dim connessioneMy As MySqlConnection
         Dim stringaconnMy As String
-        Dim dataelaboraz As Date
-        Dim parametriMy As MySqlCommand
 
         stringa_conn = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=C:\GestGare\fitav\societa.mdb"
-        dataelaboraz = Now
         connessione = New OleDbConnection(stringa_conn)
 
         stringaconnMy = "server=db.example;database=impostazioni;user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"

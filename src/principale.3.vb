@@ -34,8 +34,6 @@ Partial Public Class principale
             Dim dscriviamoci As New OleDbDataAdapter
             Dim cmd As New OleDbCommand
 
-            Dim ddata As Date = Now()
-
             ' Takes groups below 300 or from 500 up, only for competitions whose date range
             ' includes today. The ordering by anno and gara is what the change check in the loop
             ' relies on.

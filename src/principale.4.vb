@@ -13,7 +13,7 @@ Partial Public Class principale
         Dim stringa_di_connessione As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase
         Dim cn As OleDbConnection = New OleDb.OleDbConnection(stringa_di_connessione)
         Dim sql, sql_delete As String
-        Dim data_inizio, data_corrente As Date
+        Dim data_inizio As Date
         data_inizio = Now
         ' The MySQL schema name is taken from generale.codicelicenza. The LOAD DATA LOCAL statements
         ' may read only files in the csv folder (AllowLoadLocalInfileInPath).
@@ -24,7 +24,6 @@ Partial Public Class principale
             Dim da = New OleDbDataAdapter
             Dim cmd = New OleDbCommand
             'Carica gare da file access
-            data_corrente = Now
             ' The sort by anno and gara keeps each competition's rows together. The change check
             ' inside the loop depends on this to clear and refresh each competition only once.
             sql = "select classifiche.Anno, classifiche.Gara,Cod_Gruppo, classifiche.Posizione, classifiche.Nome, " &
@@ -263,7 +262,7 @@ Partial Public Class principale
         Dim stringa_di_connessione As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase
         Dim cn As OleDbConnection = New OleDb.OleDbConnection(stringa_di_connessione)
         Dim sql As String
-        Dim data_inizio, data_corrente As Date
+        Dim data_inizio As Date
         data_inizio = Now
         Dim stringa_di_connessione_mysql As String = "server=server.example;database=" & generale.codicelicenza & ";user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         Dim cn_mysql As MySqlConnection = New MySqlConnection(stringa_di_connessione_mysql)
@@ -271,7 +270,6 @@ Partial Public Class principale
             Dim ds = New DataSet
             Dim da = New OleDbDataAdapter
             Dim cmd = New OleDbCommand
-            data_corrente = Now
             sql = "select gruppiclassifiche.* from gruppiclassifiche, programma " +
             "where gruppiclassifiche.anno = programma.anno and gruppiclassifiche.gara = programma.gara" +
             " and  programma.data_inizio <= #" & prepara_data_now(Now) & "# and programma.data_fine >= #" & prepara_data_now(Now) & "# " &

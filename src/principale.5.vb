@@ -10,34 +10,19 @@ Partial Public Class principale
         Dim MyADOConnectionExcel As New System.Data.OleDb.OleDbConnection(stringaconnessione)
         Dim MyADOConnectiondb As MySqlConnection
         Dim comando As String
-        Dim ultimotiro As Date
-        ultimotiro = Now
-
 
         Dim selectCOmmand As System.Data.OleDb.OleDbCommand
         Dim selectdatatable As System.Data.DataTable
         Dim selectdataset As DataSet
         Dim datadapter As System.Data.OleDb.OleDbDataAdapter
         Dim selectCOmmand1 As System.Data.OleDb.OleDbCommand
-        Dim selectdatatable1 As System.Data.DataTable
-        Dim selectdataset1 As DataSet
-        Dim datadapter1 As System.Data.OleDb.OleDbDataAdapter
         Dim selectcommanddb As MySqlCommand
         Dim selectdtadapterdb As MySqlDataAdapter
         Dim selectdtadapterdb1 As MySqlDataAdapter
-        Dim statement As String
-        Dim statement_fields As String
-        Dim statement_values As String
         Dim progressivo As Long
-        Dim record_inserito As Boolean
         Dim orario_ordine_tiro As Date
         Dim statement_modifica As String
-        Dim statement_delete_batterie As String
-        Dim risultati_esistenti As Boolean
         Dim datatable_result As System.Data.DataTable
-        Dim selectdataset_result As DataSet
-        Dim datadapter_result As MySqlDataAdapter
-        Dim selectdatatable_result As DataTable
         Dim xp As Integer
         Dim oradb As String
 
@@ -87,7 +72,6 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
             If selectdataset.Tables(0).Rows.Count > 0 Then
                 leggi_risultati_new()
                 MyADOConnectiondb.Open()
-                Dim valori_insert As String = ""
                 Dim statement_insert As String = ""
                 Dim statement_vuota As String = ""
                 Dim parametri_riga As New List(Of MySqlParameter)

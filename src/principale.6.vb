@@ -5,19 +5,14 @@ Partial Public Class principale
 
     Private Sub leggi_risultati_serie_non_numeriche()
         Dim strConnessione As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase
-        Dim oallora As Date = Now
         Dim olconnessione As New OleDbConnection(strConnessione)
-        Dim adondbprogramma As OleDbDataAdapter
         Dim strsql As String
-        Dim dtsiscrizioni As DataTable
         Dim dsdati2 As DataSet
         Dim adoncomand As OleDbCommand
         Dim adoncomand2 As OleDbCommand
-        Dim adoncomand4 As OleDbCommand
         Dim riga As Integer
         Dim riga_progressivo As Long
         Dim data_main As DateTime = Now
-        Dim sottostringa As String
 
         elaborazione.Text = "Importazione risultati ..."
         Dim strconn As String = "server=results-db.example;database=" & codicelicenza & ";user id=" & GloUser & ";password=" & GloPsw & ";port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
@@ -26,9 +21,6 @@ Partial Public Class principale
         Dim adosqlcomand As MySqlCommand
         Dim cmdrecord As MySqlCommand
         Dim strsqlrecord As String
-        Dim adosqlcomand2 As MySqlCommand
-        Dim strsqlrecord2 As String
-        Dim tabellasqlrecord As DataTable
         Dim strupdate As String
         Dim stringa As String
         Dim stringa_riga As String
@@ -74,7 +66,6 @@ Partial Public Class principale
                 conn.Open()
                 stringa = ""
                 stringa_riga = ""
-                sottostringa = ""
                 riga_data = "00"
                 Dim orario_risultato As String
                 orario_risultato = Strings.Right(riga_data & Now.TimeOfDay.Hours.ToString, 2) & "." & Strings.Right("00" & Now.TimeOfDay.Minutes.ToString, 2)
@@ -151,7 +142,6 @@ Partial Public Class principale
                         riga_progressivo = tabellasql.Rows(0)(0)
                     End If
                     adocmdMySql.Dispose()
-                    Dim giorno_batteria As Integer = Val(dsdati2.Tables(0).Rows(riga)(3))
                     Dim prefisso As String = "@r" & riga.ToString & "_"
 
                     'se serie diversa da f

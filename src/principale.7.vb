@@ -7,7 +7,6 @@ Partial Public Class principale
     Private Sub leggi_risultati_serie_a_b_q()
         Dim sSQL As String
         Dim provider As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase
-        Dim data As DateTime = Now()
         Dim MyConn As OleDbConnection
         MyConn = New OleDbConnection(provider)
 
@@ -115,9 +114,6 @@ Partial Public Class principale
                     Dim myData1 As New DataTable
 
                     MyCommand1.Fill(myData1)
-                    Dim myresult As String = ""
-                    Dim myrisultato As String = ""
-                    Dim n_pos As Int32
                     'se la batteria non esiste la creo
                     If (myData1.Rows.Count = 0) Then
                         ' Parameters @p0..@p11 follow query columns 0..11, with four exceptions.
@@ -190,7 +186,6 @@ Partial Public Class principale
                     com1.Parameters.AddWithValue(pr & "0", progressivorisultati)
                     com1.Parameters.AddWithValue(pr & "1", dsNewPrototype.Tables(0).Rows(i)(12))
                     com1.Parameters.AddWithValue(pr & "2", dsNewPrototype.Tables(0).Rows(i)(13))
-                    n_pos = Val(dsNewPrototype.Tables(0).Rows(i)(3))
                     sql2 = sql2 & pr & "3 , " & pr & "4 , "
                     com1.Parameters.AddWithValue(pr & "3", dsNewPrototype.Tables(0).Rows(i)("n_posizione1"))
                     com1.Parameters.AddWithValue(pr & "4", dsNewPrototype.Tables(0).Rows(i)("pettorale1"))

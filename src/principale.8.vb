@@ -17,7 +17,6 @@ Partial Public Class principale
         Dim pettorale As Integer
         Dim connessione As String
         connessione = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase
-        Dim data_ricezione As DateTime = Now
         Dim connessionerisultati As New OleDbConnection(connessione)
         Dim sql As String
         Dim begin_time As DateTime
@@ -25,7 +24,6 @@ Partial Public Class principale
         elaborazione.Text = "Importazione risultati ..."
         Application.DoEvents()
 
-        Dim intestatarisultati As String = ""
         Dim intestazione_riga As String = ""
         Dim righedainserire As String = ""
         Dim connectionString As String  ' usata per vb.net e mysql
@@ -298,12 +296,9 @@ Partial Public Class principale
     Private Sub leggi_risultati()
         Dim connessione As String
         connessione = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase
-        Dim data_ricezione As DateTime = Now
         Dim connessionerisultati As New OleDbConnection(connessione)
         Dim sql As String
 
-        Dim intestatarisultati As String = ""
-        Dim intestazione_riga As String = ""
         Dim righedainserire As String = ""
         Dim connectionString As String  ' usata per vb.net e mysql
 
@@ -373,7 +368,6 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
                     Next
 
                     Dim batteria As String = ds.Tables(0).Rows(ordinamento)(3).ToString.Trim
-                    Dim serieE As String = ds.Tables(0).Rows(ordinamento)(7).ToString.Trim
                     Dim posserie As Integer = Val(batteria)
                     righedainserire &= ds.Tables(0).Rows(ordinamento)(10 + posserie - 1).ToString.Trim & ";" 'numero partecipanti della batteria
                     righedainserire &= ds.Tables(0).Rows(ordinamento)(14 + posserie - 1).ToString.Trim & ";" 'numero di serie delle batterie della categoria
