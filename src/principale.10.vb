@@ -51,7 +51,7 @@ Partial Public Class principale
             ' first result row found: 50 when the discipline is DT, otherwise 25. Later shooters,
             ' squads and competitions keep that value, except that 25 is raised to 50 for a DT
             ' shooter further down.
-            Dim Risultato As Integer = 0
+            Dim PiattelliSerie As Integer = 0
             Dim xcampo As String
             Dim xbatteria As String
             If ds.Tables(0).Rows.Count > 0 Then
@@ -75,20 +75,20 @@ Partial Public Class principale
 
                     For xprov = 0 To ds.Tables("programma" & xindseq.ToString).Rows.Count - 1 Step +1
 
-                        Dim xGioco As String = ""
+                        Dim xNomi As String = ""
 
                         ' Column 2 of the squad row is used as GIORNO. Only the first NOMI row
                         ' matching competition, day, field and squad is read below.
-                        xGioco = "SELECT * FROM NOMI WHERE " _
+                        xNomi = "SELECT * FROM NOMI WHERE " _
                             & "GARA=" & ds.Tables(0).Rows(xindseq).Item(1).ToString & " AND GIORNO=" & ds.Tables("programma" & xindseq.ToString).Rows(xprov).Item(2).ToString
-                        xGioco = xGioco & " AND N_CAMPO=" & ds.Tables("programma" & xindseq.ToString).Rows(xprov).Item("Campo").ToString & " AND BATTERIA=" & ds.Tables("programma" & xindseq.ToString).Rows(xprov).Item("Batteria").ToString
+                        xNomi = xNomi & " AND N_CAMPO=" & ds.Tables("programma" & xindseq.ToString).Rows(xprov).Item("Campo").ToString & " AND BATTERIA=" & ds.Tables("programma" & xindseq.ToString).Rows(xprov).Item("Batteria").ToString
 
                         ' mdb ep0001 è in locale per forza
                         Dim conngg1 As New MySql.Data.MySqlClient.MySqlConnection("server=localhost;database=EP0001;user id=epuser;password=<password>;port=3306;SslMode=none;UseCompression=True")
                         ' conngg1 is never opened explicitly, because Fill opens and closes it. It
                         ' is reused for the RISULTATI lookup when GloEPMode is not 0.
                         Dim Adapter As New MySql.Data.MySqlClient.MySqlDataAdapter()
-                        Adapter.SelectCommand = New MySql.Data.MySqlClient.MySqlCommand(xGioco, conngg1)
+                        Adapter.SelectCommand = New MySql.Data.MySqlClient.MySqlCommand(xNomi, conngg1)
                         Dim Table As New DataTable()
 
                         Adapter.Fill(Table)
@@ -161,11 +161,11 @@ Partial Public Class principale
                                                 ' present, replace the discipline read from NOMI.
                                                 xdisc = Microsoft.VisualBasic.Left(CStr(ds.Tables("programmaepc" & xindice3).Rows(0).Item("Specialita")), 2)
                                             End If
-                                            If Risultato = 0 And xdisc = "DT" Then
-                                                Risultato = 50
+                                            If PiattelliSerie = 0 And xdisc = "DT" Then
+                                                PiattelliSerie = 50
                                             End If
-                                            If Risultato = 0 Then
-                                                Risultato = 25
+                                            If PiattelliSerie = 0 Then
+                                                PiattelliSerie = 25
                                             End If
 
                                             If ds.Tables("programmaepc" & xindice3).Rows(0).Item("Piattelli").ToString <> "" Then
@@ -186,11 +186,11 @@ Partial Public Class principale
                                             If rilev.Rows(0).Item("Specialita").ToString <> "" Then
                                                 xdisc = Microsoft.VisualBasic.Left(CStr(rilev.Rows(0).Item("Specialita")), 2)
                                             End If
-                                            If Risultato = 0 And xdisc = "DT" Then
-                                                Risultato = 50
+                                            If PiattelliSerie = 0 And xdisc = "DT" Then
+                                                PiattelliSerie = 50
                                             End If
-                                            If Risultato = 0 Then
-                                                Risultato = 25
+                                            If PiattelliSerie = 0 Then
+                                                PiattelliSerie = 25
                                             End If
                                             If rilev.Rows(0).Item("Piattelli").ToString <> "" Then
                                                 xppiatt = rilev.Rows(0).Item("Piattelli")
@@ -202,17 +202,17 @@ Partial Public Class principale
                                     xbuoni = 0
                                     xcerchi = 0
 
-                                    ' Pads the target string so every position up to Risultato can
-                                    ' be read. Mid past the end returns an empty string, which the
-                                    ' loop also turns into a blank.
-                                    If Len(xppiatt) < Risultato Then
-                                        xppiatt = xppiatt + Space(Risultato - Len(xppiatt))
+                                    ' Pads the target string so every position up to PiattelliSerie
+                                    ' can be read. Mid past the end returns an empty string, which
+                                    ' the loop also turns into a blank.
+                                    If Len(xppiatt) < PiattelliSerie Then
+                                        xppiatt = xppiatt + Space(PiattelliSerie - Len(xppiatt))
                                     End If
                                     Dim xtot1 As String = ""
                                     ' A DT shooter met after the count was fixed at 25 raises it
                                     ' to 50, for this shooter and every later one.
-                                    If Risultato = 25 And xdisc = "DT" Then
-                                        Risultato = 50
+                                    If PiattelliSerie = 25 And xdisc = "DT" Then
+                                        PiattelliSerie = 50
                                     End If
                                     Dim xppiatt1 As String = ""
                                     Dim xpiatt As String = ""
@@ -221,7 +221,7 @@ Partial Public Class principale
                                     ' therefore keeps target positions. Example: "1101" with 25
                                     ' targets gives 3 hits, 1 miss, a total of 4, and "1101"
                                     ' followed by 21 blanks.
-                                    For xnpiatt = 1 To Risultato Step +1
+                                    For xnpiatt = 1 To PiattelliSerie Step +1
                                         xpiatt = Mid(xppiatt, xnpiatt, 1)
 
                                         If xpiatt <> "1" And xpiatt <> "0" Then
@@ -366,7 +366,7 @@ Partial Public Class principale
             myCommand.CommandText = str
             myAdapter.SelectCommand = myCommand
             myAdapter.Fill(ds, "programma")
-            Dim Risultato As Integer = 0
+            Dim PiattelliSerie As Integer = 0
             Dim xcampo As String
             Dim xbatteria As String
             If ds.Tables(0).Rows.Count > 0 Then
@@ -389,12 +389,12 @@ Partial Public Class principale
 
                     For xprov = 0 To ds.Tables("programma" & xindseq.ToString).Rows.Count - 1 Step +1
 
-                        Dim xGioco As String = ""
+                        Dim xNomi As String = ""
                         ' Column 2 of the squad row is used as GIORNO, and only the first matching
                         ' NOMI row is read.
-                        xGioco = "SELECT * FROM NOMI WHERE " _
+                        xNomi = "SELECT * FROM NOMI WHERE " _
                             & "GARA=" & ds.Tables(0).Rows(xindseq).Item(1).ToString & " AND GIORNO=" & ds.Tables("programma" & xindseq.ToString).Rows(xprov).Item(2).ToString
-                        xGioco = xGioco & " AND N_CAMPO=" & ds.Tables("programma" & xindseq.ToString).Rows(xprov).Item("Campo").ToString _
+                        xNomi = xNomi & " AND N_CAMPO=" & ds.Tables("programma" & xindseq.ToString).Rows(xprov).Item("Campo").ToString _
                                 & " AND BATTERIA=" & ds.Tables("programma" & xindseq.ToString).Rows(xprov).Item("Batteria").ToString
 
                         ' NOMI is always read from xDataBaseEp, whatever GloEP001C is. Fill opens
@@ -402,7 +402,7 @@ Partial Public Class principale
                         Dim ConnEP As New OleDb.OleDbConnection(aprimdbep)
                         myCommand.Connection = ConnEP
                         myCommand.CommandType = CommandType.Text
-                        myCommand.CommandText = xGioco
+                        myCommand.CommandText = xNomi
                         myAdapter.SelectCommand = myCommand
                         ' Emptied first: Fill adds to a table of the same name, left by the previous competition.
                         If ds.Tables.Contains("programmaep" & xprov) Then ds.Tables("programmaep" & xprov).Clear()
@@ -469,14 +469,14 @@ Partial Public Class principale
                                                 ' read from NOMI.
                                                 xdisc = Microsoft.VisualBasic.Left(CStr(ds.Tables("programmaepc" & xindice3).Rows(0).Item("Specialita")), 2)
                                             End If
-                                            ' Risultato is fixed by the first result row of the
+                                            ' PiattelliSerie is fixed by the first result row of the
                                             ' whole run and carries over to later shooters and
                                             ' competitions.
-                                            If Risultato = 0 And xdisc = "DT" Then
-                                                Risultato = 50
+                                            If PiattelliSerie = 0 And xdisc = "DT" Then
+                                                PiattelliSerie = 50
                                             End If
-                                            If Risultato = 0 Then
-                                                Risultato = 25
+                                            If PiattelliSerie = 0 Then
+                                                PiattelliSerie = 25
                                             End If
 
                                             If ds.Tables("programmaepc" & xindice3).Rows(0).Item("Piattelli").ToString <> "" Then
@@ -500,11 +500,11 @@ Partial Public Class principale
                                             If rilev.Rows(0).Item("Specialita").ToString <> "" Then
                                                 xdisc = Microsoft.VisualBasic.Left(CStr(rilev.Rows(0).Item("Specialita")), 2)
                                             End If
-                                            If Risultato = 0 And xdisc = "DT" Then
-                                                Risultato = 50
+                                            If PiattelliSerie = 0 And xdisc = "DT" Then
+                                                PiattelliSerie = 50
                                             End If
-                                            If Risultato = 0 Then
-                                                Risultato = 25
+                                            If PiattelliSerie = 0 Then
+                                                PiattelliSerie = 25
                                             End If
                                             If rilev.Rows(0).Item("Piattelli").ToString <> "" Then
                                                 xppiatt = rilev.Rows(0).Item("Piattelli")
@@ -518,21 +518,21 @@ Partial Public Class principale
 
                                     ' Mid past the end of the string returns an empty string,
                                     ' which the loop below also treats as a blank.
-                                    If Len(xppiatt) < Risultato Then
-                                        xppiatt = xppiatt + Space(Risultato - Len(xppiatt))
+                                    If Len(xppiatt) < PiattelliSerie Then
+                                        xppiatt = xppiatt + Space(PiattelliSerie - Len(xppiatt))
                                     End If
                                     Dim xtot1 As String = ""
                                     ' Raises a count fixed at 25 to 50 for a DT shooter, and it
                                     ' stays 50 afterwards.
-                                    If Risultato = 25 And xdisc = "DT" Then
-                                        Risultato = 50
+                                    If PiattelliSerie = 25 And xdisc = "DT" Then
+                                        PiattelliSerie = 50
                                     End If
                                     Dim xppiatt1 As String = ""
                                     Dim xpiatt As String = ""
                                     ' One character per target: "1" hit, "0" miss, blank
                                     ' otherwise. Example: "10" with 25 targets gives 1 hit, 1
                                     ' miss, a total of 2, and 23 trailing blanks.
-                                    For xnpiatt = 1 To Risultato Step +1
+                                    For xnpiatt = 1 To PiattelliSerie Step +1
                                         xpiatt = Mid(xppiatt, xnpiatt, 1)
 
                                         If xpiatt <> "1" And xpiatt <> "0" Then

@@ -23,7 +23,7 @@ Partial Public Class principale
         Dim inizio As Date = Now()
 
         ' Holds the queued deletes, two for each competition met in the loop.
-        Dim cmdstammatricola(1000) As String
+        Dim cancellazioni(1000) As String
 
         Dim j As Integer = 0
 
@@ -31,7 +31,7 @@ Partial Public Class principale
         Dim cmysql As New MySqlConnection(connstringmysql)
         Try
             Dim ds As New DataSet
-            Dim dscriviamoci As New OleDbDataAdapter
+            Dim da As New OleDbDataAdapter
             Dim cmd As New OleDbCommand
 
             ' Takes groups below 300 or from 500 up, only for competitions whose date range
@@ -48,8 +48,8 @@ Partial Public Class principale
             cmd.Connection = cn
             cmd.CommandType = CommandType.Text
             cmd.CommandText = query
-            dscriviamoci.SelectCommand = cmd
-            dscriviamoci.Fill(ds, "programma")
+            da.SelectCommand = cmd
+            da.Fill(ds, "programma")
 
             Dim k As Integer
             Dim tot_riga As String
@@ -89,9 +89,9 @@ Partial Public Class principale
                     If Not Val(ds.Tables(0).Rows(i)(0)) = anno Or Not Val(ds.Tables(0).Rows(i)(1)) = gara Then
                         anno = Val(ds.Tables(0).Rows(i)(0))
                         gara = Val(ds.Tables(0).Rows(i)(1))
-                        cmdstammatricola(j) = "delete from classifichetestata where Anno = " & anno.ToString & " and Gara = " & gara.ToString
+                        cancellazioni(j) = "delete from classifichetestata where Anno = " & anno.ToString & " and Gara = " & gara.ToString
                         j = j + 1
-                        cmdstammatricola(j) = "delete from classificheriga where Anno = " & anno.ToString & " and Gara = " & gara.ToString
+                        cancellazioni(j) = "delete from classificheriga where Anno = " & anno.ToString & " and Gara = " & gara.ToString
                         j = j + 1
                         'inseriamo anche i premi
                         query = "delete from premi where Anno = " & anno.ToString & " and Gara = " & gara.ToString
@@ -203,8 +203,8 @@ Partial Public Class principale
                 cmd.Connection = cn
                 cmd.CommandType = CommandType.Text
                 cmd.CommandText = query
-                dscriviamoci.SelectCommand = cmd
-                dscriviamoci.Fill(ds, "serief")
+                da.SelectCommand = cmd
+                da.Fill(ds, "serief")
                 Dim tot_riga_serie_finale As String
                 Dim contenutoriga_serie_finale As [Byte]()
                 If ds.Tables(1).Rows.Count > 0 Then
@@ -233,18 +233,18 @@ Partial Public Class principale
                 Dim caricato As Boolean = True
                 For i = 0 To j - 1
 
-                    Dim cmdd As New MySqlCommand(cmdstammatricola(i), cmysql)
+                    Dim cmdd As New MySqlCommand(cancellazioni(i), cmysql)
                     cmdd.ExecuteNonQuery()
                 Next
 
                 If Not j = 0 Then
                     'leggiamo un file csv
 
-                    Dim codicetestata As String = "LOAD DATA LOW_PRIORITY  LOCAL INFILE '" + NomeFileCsvTestata.Replace("\", "/") + "' INTO TABLE classifichetestata FIELDS TERMINATED BY ';'  LINES TERMINATED BY '" & Environment.NewLine & "' ;"
+                    Dim querycaricamento As String = "LOAD DATA LOW_PRIORITY  LOCAL INFILE '" + NomeFileCsvTestata.Replace("\", "/") + "' INTO TABLE classifichetestata FIELDS TERMINATED BY ';'  LINES TERMINATED BY '" & Environment.NewLine & "' ;"
                     ' Each load has its own Try, so a failed header load does not stop the row
                     ' load. If either fails, the deletes are undone and the old standings stay.
                     Try
-                        cmdmysql = New MySqlCommand(codicetestata, cmysql)
+                        cmdmysql = New MySqlCommand(querycaricamento, cmysql)
                         cmdmysql.ExecuteNonQuery()
                     Catch ex As Exception
                         Dim itm As ListViewItem = New ListViewItem
@@ -258,9 +258,9 @@ Partial Public Class principale
                         ' log hold the same text.
                         scrivilogerrori(Me.elaborazioni.Items(Me.elaborazioni.Items.Count - 1).Text, CDate(Me.elaborazioni.Items(Me.elaborazioni.Items.Count - 1).SubItems(1).Text), Me.elaborazioni.Items(Me.elaborazioni.Items.Count - 1).SubItems(2).Text, Me.elaborazioni.Items(Me.elaborazioni.Items.Count - 1).SubItems(3).Text)
                     End Try
-                    codicetestata = "LOAD DATA LOW_PRIORITY LOCAL INFILE '" + NomeFileCsvRiga.Replace("\", "/") + "' INTO TABLE classificheriga FIELDS TERMINATED BY ';'  LINES TERMINATED BY '" & Environment.NewLine & "' ;"
+                    querycaricamento = "LOAD DATA LOW_PRIORITY LOCAL INFILE '" + NomeFileCsvRiga.Replace("\", "/") + "' INTO TABLE classificheriga FIELDS TERMINATED BY ';'  LINES TERMINATED BY '" & Environment.NewLine & "' ;"
                     Try
-                        cmdmysql = New MySqlCommand(codicetestata, cmysql)
+                        cmdmysql = New MySqlCommand(querycaricamento, cmysql)
                         cmdmysql.ExecuteNonQuery()
 
                     Catch ex As Exception

@@ -7,7 +7,7 @@ Partial Public Class principale
         Dim stringaconnessione As String
         stringaconnessione = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase
 
-        Dim MyADOConnectionExcel As New System.Data.OleDb.OleDbConnection(stringaconnessione)
+        Dim MyADOConnectionJet As New System.Data.OleDb.OleDbConnection(stringaconnessione)
         Dim MyADOConnectiondb As MySqlConnection
         Dim comando As String
 
@@ -15,7 +15,7 @@ Partial Public Class principale
         Dim selectdatatable As System.Data.DataTable
         Dim selectdataset As DataSet
         Dim datadapter As System.Data.OleDb.OleDbDataAdapter
-        Dim selectCOmmand1 As System.Data.OleDb.OleDbCommand
+        Dim comandoazzeramento As System.Data.OleDb.OleDbCommand
         Dim selectcommanddb As MySqlCommand
         Dim selectdtadapterdb As MySqlDataAdapter
         Dim selectdtadapterdb1 As MySqlDataAdapter
@@ -63,7 +63,7 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
             selectdataset = New DataSet
             datadapter = New System.Data.OleDb.OleDbDataAdapter
             selectCOmmand = New System.Data.OleDb.OleDbCommand
-            selectCOmmand.Connection = MyADOConnectionExcel
+            selectCOmmand.Connection = MyADOConnectionJet
             selectCOmmand.CommandType = CommandType.Text
             selectCOmmand.CommandText = comando
             datadapter.SelectCommand = selectCOmmand
@@ -215,18 +215,18 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
                                 comando = comando & " Serie = ? and "
                                 comando = comando & " Squadra = ?  "
 
-                                If MyADOConnectionExcel.State = ConnectionState.Closed Then
-                                    MyADOConnectionExcel.Open()
+                                If MyADOConnectionJet.State = ConnectionState.Closed Then
+                                    MyADOConnectionJet.Open()
                                 End If
 
-                                selectCOmmand1 = New System.Data.OleDb.OleDbCommand(comando, MyADOConnectionExcel)
-                                selectCOmmand1.Parameters.AddWithValue("@Anno", selectdataset.Tables(0).Rows(i).Item(0).ToString)
-                                selectCOmmand1.Parameters.AddWithValue("@Gara", selectdataset.Tables(0).Rows(i).Item(1))
-                                selectCOmmand1.Parameters.AddWithValue("@Giorno", selectdataset.Tables(0).Rows(i).Item(3).ToString)
-                                selectCOmmand1.Parameters.AddWithValue("@Batteria", selectdataset.Tables(0).Rows(i).Item(5))
-                                selectCOmmand1.Parameters.AddWithValue("@Serie", selectdataset.Tables(0).Rows(i).Item(7).ToString)
-                                selectCOmmand1.Parameters.AddWithValue("@Squadra", selectdataset.Tables(0).Rows(i).Item(9))
-                                azzeramenti.Add(selectCOmmand1)
+                                comandoazzeramento = New System.Data.OleDb.OleDbCommand(comando, MyADOConnectionJet)
+                                comandoazzeramento.Parameters.AddWithValue("@Anno", selectdataset.Tables(0).Rows(i).Item(0).ToString)
+                                comandoazzeramento.Parameters.AddWithValue("@Gara", selectdataset.Tables(0).Rows(i).Item(1))
+                                comandoazzeramento.Parameters.AddWithValue("@Giorno", selectdataset.Tables(0).Rows(i).Item(3).ToString)
+                                comandoazzeramento.Parameters.AddWithValue("@Batteria", selectdataset.Tables(0).Rows(i).Item(5))
+                                comandoazzeramento.Parameters.AddWithValue("@Serie", selectdataset.Tables(0).Rows(i).Item(7).ToString)
+                                comandoazzeramento.Parameters.AddWithValue("@Squadra", selectdataset.Tables(0).Rows(i).Item(9))
+                                azzeramenti.Add(comandoazzeramento)
                             End If
 
                         End If
@@ -266,7 +266,7 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
             li.SubItems.Add("ERROR - " & ex.Message)
             elaborazioni.Items.Add(li)
             scrivilogerrori(elaborazioni.Items(elaborazioni.Items.Count - 1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(2).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(3).Text)
-            MyADOConnectionExcel.Close()
+            MyADOConnectionJet.Close()
             If MyADOConnectiondb.State = ConnectionState.Open Then MyADOConnectiondb.Close()
             Exit Sub
         End Try
@@ -275,7 +275,7 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
         If MyADOConnectiondb.State = ConnectionState.Open Then
             MyADOConnectiondb.Close()
         End If
-        MyADOConnectionExcel.Close()
+        MyADOConnectionJet.Close()
 
 
     End Sub

@@ -130,14 +130,14 @@ Partial Public Class principale
                         cmdrecord.Connection = conn
                         cmdrecord.ExecuteNonQuery()
                         strsqlrecord = "Select LAST_INSERT_ID()"
-                        Dim adoappend2003 As New MySqlDataAdapter
-                        adoappend2003.SelectCommand = New MySqlCommand(strsqlrecord, conn)
+                        Dim adattatoreid As New MySqlDataAdapter
+                        adattatoreid.SelectCommand = New MySqlCommand(strsqlrecord, conn)
                         Dim tabellasqlrecord2 As New DataTable
-                        adoappend2003.Fill(tabellasqlrecord2)
+                        adattatoreid.Fill(tabellasqlrecord2)
                         If tabellasqlrecord2.Rows.Count > 0 Then
                             riga_progressivo = tabellasqlrecord2.Rows(0)(0)
                         End If
-                        adoappend2003.Dispose()
+                        adattatoreid.Dispose()
                     Else
                         riga_progressivo = tabellasql.Rows(0)(0)
                     End If

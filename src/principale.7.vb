@@ -12,9 +12,9 @@ Partial Public Class principale
 
         Dim datarif As DateTime
 
-        Dim dsNewPrototype As DataSet
-        Dim MyCommand As OleDbDataAdapter
-        Dim pippo1 As OleDbCommand
+        Dim dsRisultati As DataSet
+        Dim MyAdapter As OleDbDataAdapter
+        Dim MyCommand As OleDbCommand
 
 
         datarif = Now
@@ -51,21 +51,21 @@ Partial Public Class principale
                        & " programma.data_inizio <= #" & prepara_data_now(Now()) & "# and programma.data_fine >= #" & prepara_data_now(Now()) & "#  " & vbNewLine _
                        & "order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie.batteria, batterie.serie"
 
-            dsNewPrototype = New DataSet
+            dsRisultati = New DataSet
 
-            MyCommand = New OleDbDataAdapter
+            MyAdapter = New OleDbDataAdapter
 
-            pippo1 = New OleDbCommand
+            MyCommand = New OleDbCommand
 
-            pippo1.Connection = MyConn
-            pippo1.CommandType = CommandType.Text
-            pippo1.CommandText = sSQL
-            MyCommand.SelectCommand = pippo1
-            MyCommand.Fill(dsNewPrototype, "programma")
+            MyCommand.Connection = MyConn
+            MyCommand.CommandType = CommandType.Text
+            MyCommand.CommandText = sSQL
+            MyAdapter.SelectCommand = MyCommand
+            MyAdapter.Fill(dsRisultati, "programma")
 
             ' With no rows, the MySQL connection is never opened and nothing is published or
             ' flagged.
-            If dsNewPrototype.Tables(0).Rows.Count > 0 Then
+            If dsRisultati.Tables(0).Rows.Count > 0 Then
 
                 conn1.Open()
 
@@ -84,12 +84,12 @@ Partial Public Class principale
                 orario = Microsoft.VisualBasic.Right("00" & Now.TimeOfDay.Hours.ToString, 2) & "." & _
                           Microsoft.VisualBasic.Right("00" & Now.TimeOfDay.Minutes.ToString, 2)
 
-                For i As Integer = 0 To dsNewPrototype.Tables(0).Rows.Count - 1
+                For i As Integer = 0 To dsRisultati.Tables(0).Rows.Count - 1
                     If (conn1.State = ConnectionState.Closed) Then
                         conn1.Open()
                     End If
 
-                    elaborazione.Text = "Importazione risultati " & i.ToString & " di " & dsNewPrototype.Tables(0).Rows.Count.ToString
+                    elaborazione.Text = "Importazione risultati " & i.ToString & " di " & dsRisultati.Tables(0).Rows.Count.ToString
 
 
                     ' A squad header is identified by Anno, Gara, DataG, Giorno, Campo, Batteria
@@ -102,18 +102,18 @@ Partial Public Class principale
                     sSQL = sSQL & " Batteria = @Batteria and "
                     sSQL = sSQL & " Serie = @Serie"
 
-                    Dim MyCommand1 As New MySqlDataAdapter
-                    MyCommand1.SelectCommand = New MySqlCommand(sSQL, conn1)
-                    MyCommand1.SelectCommand.Parameters.AddWithValue("@Anno", dsNewPrototype.Tables(0).Rows(i)(0))
-                    MyCommand1.SelectCommand.Parameters.AddWithValue("@Gara", dsNewPrototype.Tables(0).Rows(i)(1))
-                    MyCommand1.SelectCommand.Parameters.AddWithValue("@DataG", convertidata(dsNewPrototype.Tables(0).Rows(i)(2).ToString))
-                    MyCommand1.SelectCommand.Parameters.AddWithValue("@Giorno", dsNewPrototype.Tables(0).Rows(i)(3))
-                    MyCommand1.SelectCommand.Parameters.AddWithValue("@Campo", dsNewPrototype.Tables(0).Rows(i)(4))
-                    MyCommand1.SelectCommand.Parameters.AddWithValue("@Batteria", dsNewPrototype.Tables(0).Rows(i)(5))
-                    MyCommand1.SelectCommand.Parameters.AddWithValue("@Serie", dsNewPrototype.Tables(0).Rows(i)(7).ToString)
+                    Dim MyAdapter1 As New MySqlDataAdapter
+                    MyAdapter1.SelectCommand = New MySqlCommand(sSQL, conn1)
+                    MyAdapter1.SelectCommand.Parameters.AddWithValue("@Anno", dsRisultati.Tables(0).Rows(i)(0))
+                    MyAdapter1.SelectCommand.Parameters.AddWithValue("@Gara", dsRisultati.Tables(0).Rows(i)(1))
+                    MyAdapter1.SelectCommand.Parameters.AddWithValue("@DataG", convertidata(dsRisultati.Tables(0).Rows(i)(2).ToString))
+                    MyAdapter1.SelectCommand.Parameters.AddWithValue("@Giorno", dsRisultati.Tables(0).Rows(i)(3))
+                    MyAdapter1.SelectCommand.Parameters.AddWithValue("@Campo", dsRisultati.Tables(0).Rows(i)(4))
+                    MyAdapter1.SelectCommand.Parameters.AddWithValue("@Batteria", dsRisultati.Tables(0).Rows(i)(5))
+                    MyAdapter1.SelectCommand.Parameters.AddWithValue("@Serie", dsRisultati.Tables(0).Rows(i)(7).ToString)
                     Dim myData1 As New DataTable
 
-                    MyCommand1.Fill(myData1)
+                    MyAdapter1.Fill(myData1)
                     'se la batteria non esiste la creo
                     If (myData1.Rows.Count = 0) Then
                         ' Parameters @p0..@p11 follow query columns 0..11, with four exceptions.
@@ -128,22 +128,22 @@ Partial Public Class principale
                             ' The last parameter gets no trailing comma, which closes the VALUES
                             ' list correctly.
                             If (Z = 11) Then
-                                command.Parameters.AddWithValue("@p" & Z.ToString, IIf(dsNewPrototype.Tables(0).Rows(i)(Z).ToString = "", 0, dsNewPrototype.Tables(0).Rows(i)(Z)))
+                                command.Parameters.AddWithValue("@p" & Z.ToString, IIf(dsRisultati.Tables(0).Rows(i)(Z).ToString = "", 0, dsRisultati.Tables(0).Rows(i)(Z)))
                             Else
                                 If (Z = 2) Then
-                                    command.Parameters.AddWithValue("@p" & Z.ToString, convertidata(dsNewPrototype.Tables(0).Rows(i)(Z).ToString))
+                                    command.Parameters.AddWithValue("@p" & Z.ToString, convertidata(dsRisultati.Tables(0).Rows(i)(Z).ToString))
                                 Else
                                     If (Z = 8) Then
-                                        If (dsNewPrototype.Tables(0).Rows(i)(Z).ToString = "") Then
+                                        If (dsRisultati.Tables(0).Rows(i)(Z).ToString = "") Then
                                             command.Parameters.AddWithValue("@p" & Z.ToString, orario)
                                         Else
-                                            command.Parameters.AddWithValue("@p" & Z.ToString, dsNewPrototype.Tables(0).Rows(i)(Z).ToString)
+                                            command.Parameters.AddWithValue("@p" & Z.ToString, dsRisultati.Tables(0).Rows(i)(Z).ToString)
                                         End If
                                     Else
                                         If (Z = 6) Then
-                                            command.Parameters.AddWithValue("@p" & Z.ToString, dsNewPrototype.Tables(0).Rows(i)(5).ToString)
+                                            command.Parameters.AddWithValue("@p" & Z.ToString, dsRisultati.Tables(0).Rows(i)(5).ToString)
                                         Else
-                                            command.Parameters.AddWithValue("@p" & Z.ToString, dsNewPrototype.Tables(0).Rows(i)(Z).ToString)
+                                            command.Parameters.AddWithValue("@p" & Z.ToString, dsRisultati.Tables(0).Rows(i)(Z).ToString)
                                         End If
                                     End If
                                 End If
@@ -159,23 +159,23 @@ Partial Public Class principale
                         ' The new header's key is read back as the last one this connection
                         ' inserted.
                         sSQL = "Select LAST_INSERT_ID()"
-                        Dim MyCommand3 As New MySqlDataAdapter
-                        MyCommand3.SelectCommand = New MySqlCommand(sSQL, conn1)
+                        Dim MyAdapter3 As New MySqlDataAdapter
+                        MyAdapter3.SelectCommand = New MySqlCommand(sSQL, conn1)
 
                         Dim myData3 As New DataTable
 
-                        MyCommand3.Fill(myData3)
+                        MyAdapter3.Fill(myData3)
 
                         If myData3.Rows.Count > 0 Then
                             progressivorisultati = myData3.Rows(0)(0)
                         End If
 
-                        MyCommand3.Dispose()
+                        MyAdapter3.Dispose()
                     Else
                         progressivorisultati = myData1.Rows(0)(0)
                     End If
                     'Prepariamo la query sql per le prove
-                    MyCommand1.Dispose()
+                    MyAdapter1.Dispose()
 
                     ' All result rows are gathered into one multi-row insert. Each row's
                     ' parameters are prefixed with its index, so row 3 uses @r3_0..@r3_7 and names
@@ -184,21 +184,21 @@ Partial Public Class principale
                     Dim pr As String = "@r" & i.ToString & "_"
                     sql2 = sql2 & "(" & pr & "0 , " & pr & "1 , " & pr & "2 , "
                     com1.Parameters.AddWithValue(pr & "0", progressivorisultati)
-                    com1.Parameters.AddWithValue(pr & "1", dsNewPrototype.Tables(0).Rows(i)(12))
-                    com1.Parameters.AddWithValue(pr & "2", dsNewPrototype.Tables(0).Rows(i)(13))
+                    com1.Parameters.AddWithValue(pr & "1", dsRisultati.Tables(0).Rows(i)(12))
+                    com1.Parameters.AddWithValue(pr & "2", dsRisultati.Tables(0).Rows(i)(13))
                     sql2 = sql2 & pr & "3 , " & pr & "4 , "
-                    com1.Parameters.AddWithValue(pr & "3", dsNewPrototype.Tables(0).Rows(i)("n_posizione1"))
-                    com1.Parameters.AddWithValue(pr & "4", dsNewPrototype.Tables(0).Rows(i)("pettorale1"))
+                    com1.Parameters.AddWithValue(pr & "3", dsRisultati.Tables(0).Rows(i)("n_posizione1"))
+                    com1.Parameters.AddWithValue(pr & "4", dsRisultati.Tables(0).Rows(i)("pettorale1"))
                     Dim vstringarisultato As String = ""
                     ' Piattelli is a string of "1", one per target. Series A counts barrage and
                     ' B/Q count americano1. For example, barrage 4 gives "1111" and TotaleBuoni 4.
                     ' A null count gives an empty string and a total of 0.
-                    If dsNewPrototype.Tables(0).Rows(i)("serie").ToString = "A" Then
-                        For z1 = 1 To IIf(Not IsDBNull(dsNewPrototype.Tables(0).Rows(i)("barrage")), dsNewPrototype.Tables(0).Rows(i)("barrage"), 0)
+                    If dsRisultati.Tables(0).Rows(i)("serie").ToString = "A" Then
+                        For z1 = 1 To IIf(Not IsDBNull(dsRisultati.Tables(0).Rows(i)("barrage")), dsRisultati.Tables(0).Rows(i)("barrage"), 0)
                             vstringarisultato += "1"
                         Next
                     Else
-                        For z1 = 1 To IIf(Not IsDBNull(dsNewPrototype.Tables(0).Rows(i)("americano1")), dsNewPrototype.Tables(0).Rows(i)("americano1"), 0)
+                        For z1 = 1 To IIf(Not IsDBNull(dsRisultati.Tables(0).Rows(i)("americano1")), dsRisultati.Tables(0).Rows(i)("americano1"), 0)
                             vstringarisultato += "1"
                         Next
                     End If
@@ -210,18 +210,18 @@ Partial Public Class principale
                     sql2 = sql2 & " NULL , NULL ,NULL ,NULL , " & pr & "7) , "
                     com1.Parameters.AddWithValue(pr & "5", vstringarisultato)
                     com1.Parameters.AddWithValue(pr & "6", vstringarisultato.Length)
-                    com1.Parameters.AddWithValue(pr & "7", dsNewPrototype.Tables(0).Rows(i)("flag_stato").ToString)
+                    com1.Parameters.AddWithValue(pr & "7", dsRisultati.Tables(0).Rows(i)("flag_stato").ToString)
 
                     ' Clears Flag_Risultati on the local squad row to mark it as sent, once the
                     ' batched upsert below has run. Anno, Giorno and Serie are quoted as text,
                     ' while Gara, Batteria and Squadra are written unquoted.
                     sSQL = "Update batterie set Flag_Risultati = 0 where Flag_Risultati = 1 "
-                    sSQL = sSQL & " and Anno = """ & dsNewPrototype.Tables(0).Rows(i)(0).ToString & """ and "
-                    sSQL = sSQL & " Gara = " & dsNewPrototype.Tables(0).Rows(i)(1).ToString & " and "
-                    sSQL = sSQL & " Giorno = """ & dsNewPrototype.Tables(0).Rows(i)(3).ToString & """ and "
-                    sSQL = sSQL & " Batteria = " & dsNewPrototype.Tables(0).Rows(i)(5).ToString & " and "
-                    sSQL = sSQL & " Serie = """ & dsNewPrototype.Tables(0).Rows(i)(7).ToString & """ and "
-                    sSQL = sSQL & " Squadra = " & dsNewPrototype.Tables(0).Rows(i)(9).ToString & "  "
+                    sSQL = sSQL & " and Anno = """ & dsRisultati.Tables(0).Rows(i)(0).ToString & """ and "
+                    sSQL = sSQL & " Gara = " & dsRisultati.Tables(0).Rows(i)(1).ToString & " and "
+                    sSQL = sSQL & " Giorno = """ & dsRisultati.Tables(0).Rows(i)(3).ToString & """ and "
+                    sSQL = sSQL & " Batteria = " & dsRisultati.Tables(0).Rows(i)(5).ToString & " and "
+                    sSQL = sSQL & " Serie = """ & dsRisultati.Tables(0).Rows(i)(7).ToString & """ and "
+                    sSQL = sSQL & " Squadra = " & dsRisultati.Tables(0).Rows(i)(9).ToString & "  "
                     ' Fill opened and closed MyConn on its own, so the update has to open it
                     ' explicitly.
                     If MyConn.State = ConnectionState.Closed Then

@@ -398,8 +398,8 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
                 sql = "LOAD DATA LOW_PRIORITY LOCAL INFILE '" & filedoconsegnare.Replace("\", "/") & "' INTO TABLE risultati FIELDS TERMINATED BY ';' " & " LINES TERMINATED BY '" & System.Environment.NewLine & "' ;"
                 Try
                     If cn.State = ConnectionState.Closed Then cn.Open()
-                    Dim medio As New MySqlCommand(sql, cn)
-                    medio.ExecuteNonQuery()
+                    Dim caricamento As New MySqlCommand(sql, cn)
+                    caricamento.ExecuteNonQuery()
                 Catch ex As Exception
                     MsgBox(ex.Message)
                 End Try
