@@ -153,7 +153,6 @@ Partial Public Class principale
                         For yCiclo = 1 To 3
                             If Not ds.Tables(0).Rows(jj).Item("Americano" & yCiclo.ToString).ToString = "0" And Not ds.Tables(0).Rows(jj).Item("Americano" & yCiclo.ToString).ToString = "" Then
                                 testata = ""
-                                testata = ""
                                 testata = ds.Tables(0).Rows(jj).Item(0).ToString + ";" + ds.Tables(0).Rows(jj).Item(1).ToString + ";" + ds.Tables(0).Rows(jj).Item(4) + ";"
                                 testata = testata & "3;" & yCiclo.ToString & ";" & ds.Tables(0).Rows(jj).Item("Americano" & yCiclo.ToString).ToString & ";"
                                 testata += Environment.NewLine

@@ -362,7 +362,7 @@ Partial Public Class principale
                                         xkk1 = k1 + (arrSeq1 - k1)
                                     End If
                                     For j2 As Integer = k1 To xkk1 Step +1
-                                        Dim pc8 As Cell = New Cell(1, 3).Add(New Paragraph(dtxg.Columns(1 + ((j2 - 1) * 5)).ColumnName.ToString))
+                                        Dim pc8 As Cell = New Cell(1, 3).Add(New Paragraph(dtxg.Columns(1 + ((j2 - 1) * 5)).ColumnName))
                                         table4.AddCell(pc8)
                                     Next
                                     table4.SetFontSize(8)

@@ -394,7 +394,7 @@ Partial Public Class principale
                 myquery.Parameters.AddWithValue("@operazione", operazione)
                 ' Stored as 24-hour text to the second, so two events in the same second get the
                 ' same timestamp.
-                myquery.Parameters.AddWithValue("@dataevento", Format(dataevento, "yyyy-MM-dd HH:mm:ss").ToString)
+                myquery.Parameters.AddWithValue("@dataevento", Format(dataevento, "yyyy-MM-dd HH:mm:ss"))
                 myquery.Parameters.AddWithValue("@descrizione", descrizione)
                 myquery.Parameters.AddWithValue("@esito", esito)
                 myquery.ExecuteNonQuery()
