@@ -498,7 +498,7 @@ Partial Public Class principale
                 ' ends the loop for all remaining rows.
                 For importati = 0 To registroprogramma.Tables(0).Rows.Count - 1
                     selezione = "insert into societa ("
-                    Dim valorci As String = ""
+                    Dim valori As String = ""
                     ' Each row gets a new command, so the names @valore0, @valore1, ... are reused
                     ' per row without clashing.
                     comando = New MySqlCommand
@@ -506,20 +506,20 @@ Partial Public Class principale
                         selezione = selezione & " " & registroprogramma.Tables(0).Columns(incolonna).ColumnName
 
                         Dim nomeParametro As String = "@valore" & incolonna.ToString
-                        valorci = valorci & " " & nomeParametro & " "
+                        valori = valori & " " & nomeParametro & " "
                         ' Values go as text, and DBNull becomes an empty string.
                         comando.Parameters.AddWithValue(nomeParametro, registroprogramma.Tables(0).Rows(importati).Item(incolonna).ToString)
 
                         If incolonna <> registroprogramma.Tables(0).Columns.Count - 1 Then
                             selezione = selezione & " , "
 
-                            valorci = valorci & " , "
+                            valori = valori & " , "
 
                         End If
                     Next
 
                     selezione = selezione & ") VALUES ("
-                    selezione = selezione & valorci & ")"
+                    selezione = selezione & valori & ")"
 
                     With comando
                         .CommandText = selezione

@@ -11,7 +11,7 @@ Partial Public Class principale
         Dim MyADOConnectiondb As MySqlConnection
         Dim comando As String
 
-        Dim selectCOmmand As System.Data.OleDb.OleDbCommand
+        Dim selectCommand As System.Data.OleDb.OleDbCommand
         Dim selectdatatable As System.Data.DataTable
         Dim selectdataset As DataSet
         Dim datadapter As System.Data.OleDb.OleDbDataAdapter
@@ -62,11 +62,11 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
 
             selectdataset = New DataSet
             datadapter = New System.Data.OleDb.OleDbDataAdapter
-            selectCOmmand = New System.Data.OleDb.OleDbCommand
-            selectCOmmand.Connection = MyADOConnectionJet
-            selectCOmmand.CommandType = CommandType.Text
-            selectCOmmand.CommandText = comando
-            datadapter.SelectCommand = selectCOmmand
+            selectCommand = New System.Data.OleDb.OleDbCommand
+            selectCommand.Connection = MyADOConnectionJet
+            selectCommand.CommandType = CommandType.Text
+            selectCommand.CommandText = comando
+            datadapter.SelectCommand = selectCommand
             datadapter.Fill(selectdataset, "programma")
 
             If selectdataset.Tables(0).Rows.Count > 0 Then
